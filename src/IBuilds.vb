@@ -1,0 +1,6 @@
+''' <summary>
+''' Form logic is empty. Layout is set in InitializeComponent.
+''' </summary>
+Class IBuilds
+
+End Class
