@@ -810,7 +810,7 @@ Nochangeset:
                 Else
                     If CheckOut = True Then
                         CheckOut = False
-                        Dim SvnR As Integer = RS("SvnRevision")
+                        Dim SvnR As Integer = NVL(RS("SvnRevision"), 0)
                         If ServerItem_checkout(NVL(RS("ServerItem"), ""), SvnR) = True Then
                             MResult = True
                             Return MResult
@@ -928,7 +928,7 @@ Nochangeset:
                 Exit Sub
             End If
             csNo = RS("BranchedFromVersion")
-            BranchSvnRevision = RS("SvnbranchRevision")
+            If RS.Table.Columns.Contains("SvnbranchRevision") Then BranchSvnRevision = NVL(RS("SvnbranchRevision"), 0)
 
             ' For non-SVN sources, the branch point is the highest BranchedFromVersion among this
             ' revision's branch rows under the same root.
@@ -1479,7 +1479,7 @@ Nochangeset:
             If BranchTable.Tables(0).Rows.Count = 1 Then
                 ReDim Preserve LabelItems(0)
                 Dim minchangesetid As Integer = Get_ChangeSetNewID(NVL(vsRS("BranchedFromVersion"), "0"), "Create_SVN_Tag", True)
-                LabelItems(0) = New LabelItemSpec(New ItemSpec(NVL(vsRS("BranchFromPath"), ""), RecursionType.Full), Get_Vs(minchangesetid), False)
+                LabelItems(0) = New LabelItemSpec(New ItemSpec(New_ServerItem(NVL(vsRS("BranchFromPath"), "")), RecursionType.Full), Get_Vs(minchangesetid), False)
 
 
                 Create_Label(csRS, vsRS, LabelItems)

@@ -35,7 +35,7 @@ Module dbcreate
                     ' VersionALL_DBcreate calls VersionBasic_DBcreate itself, so versionfile and
                     ' tbl_ChangeSet are created here too. Calling VersionBasic_DBcreate separately
                     ' as well would run the same CREATE TABLE twice on one database.
-                    If Mymain.workitems.Checked = True Then VersionALL_DBcreate(CN)
+                    VersionALL_DBcreate(CN)
             End Select
             Create_DataBase = True
         Catch ex As Exception
