@@ -152,7 +152,7 @@ Module BasicModule
 			i = mPos
 		Loop
 		If i > 2 Then Return Mid(Path, 1, i - 1)
-		Return Path
+		Return ""
 	End Function
 
 	Public Sub Delete_File(ByVal mFilename As String)

@@ -5,6 +5,7 @@ Public Class Mymain
     ''' </summary>
     Private UserDA As SqlClient.SqlDataAdapter
     Private UserTable As DataTable
+    Private UserSource As String
 
     Private Sub Mymain_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         TFSConnect.ShowDialog()
@@ -58,62 +59,56 @@ Public Class Mymain
         Return Args & """"
     End Function
 
-    Private Sub ANALYZEBUTTON_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ANALYZEBUTTON.Click
+    ''' <summary>
+    ''' Runs a job once its connections, licence and project are ready, with the buttons busy.
+    ''' </summary>
+    Private Sub Run_Job(ByVal Job As Action)
         If Not Job_Ready() Then Exit Sub
         startBusy()
         Try
-            If dbcreate.Create_DataBase() Then
-                If TabControl1.SelectedTab.Name = "SVN" Then
-                    Svnmigration.Tag = Get_AnalyzeArgs()
-                    Svnmigration.ShowDialog()
-                    VC_Restore.SVN_Analyzing()
-                    VC_Restore.Add_Users()
-                Else
-                    VC_Backup.Start()
-                    If workitems.Checked Then Wi_Backup.start()
-                End If
-            End If
-            Load_Users()
-        Finally
-            endBusy()
-        End Try
-    End Sub
-
-    Private Sub SVN2TFSButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SVN2TFSButton.Click
-        If Not Job_Ready() Then Exit Sub
-        startBusy()
-        Try
-            Save_Users()
-            SvnFilesCheckout.MyReport = "OK"
-            VC_Restore.Start()
-            If TabControl1.SelectedTab.Name = "Backup" And workitems.Checked Then Wi_Restore.Start()
-            If KL.Validate.Equals("OK") And Not KL.Unlimited Then KL.CounterUpdate(VC_Restore.SItemUsed, False)
+            Job()
         Finally
             Fuser.Enabled = True
             endBusy()
         End Try
     End Sub
 
+    Private Sub ANALYZEBUTTON_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ANALYZEBUTTON.Click
+        Run_Job(Sub()
+                    If dbcreate.Create_DataBase() Then
+                        If TabControl1.SelectedTab.Name = "SVN" Then
+                            Svnmigration.Tag = Get_AnalyzeArgs()
+                            Svnmigration.ShowDialog()
+                            VC_Restore.SVN_Analyzing()
+                            VC_Restore.Add_Users()
+                        Else
+                            VC_Backup.Start()
+                            If workitems.Checked Then Wi_Backup.start()
+                        End If
+                    End If
+                    Load_Users()
+                End Sub)
+    End Sub
+
+    Private Sub SVN2TFSButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SVN2TFSButton.Click
+        Run_Job(Sub()
+                    Save_Users()
+                    SvnFilesCheckout.MyReport = "OK"
+                    VC_Restore.Start()
+                    If TabControl1.SelectedTab.Name = "Backup" And workitems.Checked Then Wi_Restore.Start()
+                    If KL.Validate.Equals("OK") And Not KL.Unlimited Then KL.CounterUpdate(VC_Restore.SItemUsed, False)
+                End Sub)
+    End Sub
+
     Private Sub CHECKBUTTON_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CHECKBUTTON.Click
-        If Not Job_Ready() Then Exit Sub
-        startBusy()
-        Try
-            VC_Restore.SVN_Analyzing()
-        Finally
-            endBusy()
-        End Try
+        Run_Job(AddressOf VC_Restore.SVN_Analyzing)
     End Sub
 
     Private Sub UNDO_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UNDO_Button.Click
-        If Not Job_Ready() Then Exit Sub
-        startBusy()
-        Try
-            DBModule.DB_Drop(SQLconnect.SQLConStr.Text, dbcreate.MigrationDB)
-            Fuser.DataSource = Nothing
-            UserTable = Nothing
-        Finally
-            endBusy()
-        End Try
+        Run_Job(Sub()
+                    DBModule.DB_Drop(SQLconnect.SQLConStr.Text, dbcreate.MigrationDB)
+                    Load_Users(True)
+                End Sub)
     End Sub
 
     Private Sub CancelBUTTON_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelBUTTON.Click
@@ -127,23 +122,34 @@ Public Class Mymain
     ''' <summary>
     ''' Shows the migration database's UserMapping in Fuser for editing.
     ''' </summary>
-    Private Sub Load_Users()
+    Private Sub Load_Users(Optional ByVal Quiet As Boolean = False)
+        UserTable = Nothing
+        UserSource = dbcreate.MigrationDB & SQLconnect.SQLConStr.Text
         Try
             UserDA = MyUsqlAdapter("select * from " & dbcreate.MigrationDB & ".dbo.UserMapping", SQLconnect.SQLConStr.Text)
-            UserTable = New DataTable
-            UserDA.Fill(UserTable)
-            Fuser.DataSource = UserTable
+            Dim Users As New DataTable
+            UserDA.Fill(Users)
+            UserTable = Users
         Catch ex As Exception
-            UserTable = Nothing
-            Add_Errors1("User Mapping " & ex.Message, ErrorColor)
+            If Not Quiet Then Add_Errors1("User Mapping " & ex.Message, ErrorColor)
         End Try
+        Fuser.DataSource = UserTable
+    End Sub
+
+    ''' <summary>
+    ''' A team project entered on a connected server shows its migration database's mapping.
+    ''' </summary>
+    Private Sub TFSProject_Leave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TFSProject.Leave
+        If TFSProject.Text = "" Or Not SQLconnect.IsServerReady Then Exit Sub
+        dbcreate.MigrationDB = dbcreate.DBpreFix & TFSProject.Text
+        Load_Users(True)
     End Sub
 
     ''' <summary>
     ''' Stores the grid's edits and fills dbcreate.UserIDMap and UserNameMap from UserMapping.
     ''' </summary>
     Private Sub Save_Users()
-        If UserTable Is Nothing Then Load_Users()
+        If UserTable Is Nothing Or UserSource <> dbcreate.MigrationDB & SQLconnect.SQLConStr.Text Then Load_Users()
         If UserTable Is Nothing Then Exit Sub
         dbcreate.UserIDMap.Clear()
         dbcreate.UserNameMap.Clear()

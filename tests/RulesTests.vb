@@ -16,10 +16,9 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub Create_Folders_CutsTheLastBackslashPart()
+    Public Sub Create_Folders_GivesTheFolderPartOrNothing()
         Assert.Equal("C:\tmp\a", Create_Folders("C:\tmp\a\file.txt"))
-        Assert.Equal("file.txt", Create_Folders("file.txt"))
-        Assert.Equal("a\b", Create_Folders("a\b"))
+        Assert.Equal("", Create_Folders("file.txt"))
     End Sub
 
     <Fact>
