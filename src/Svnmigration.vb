@@ -87,7 +87,10 @@ Public Class Svnmigration
 
     Private Sub ErrorDataReceived(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
         Try
-            Me.Invoke(New EventHandler(AddressOf AddLine), New Object() {True, e})
+            ' Without the reader thread's context, AddLine finds the shown main window under Mono.
+            Using Threading.ExecutionContext.SuppressFlow()
+                Me.Invoke(New EventHandler(AddressOf AddLine), New Object() {True, e})
+            End Using
             Debug.WriteLine(e.Data)
         Catch ex As Exception
 
@@ -119,6 +122,7 @@ Public Class Svnmigration
 
     Private Sub Vssconverter_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         VssOutput.Clear()
+        btnStop.Text = "Terminate"
         RunExe()
 
     End Sub
