@@ -107,6 +107,8 @@ Public Class Mymain
     Private Sub UNDO_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UNDO_Button.Click
         Run_Job(Sub()
                     DBModule.DB_Drop(SQLconnect.SQLConStr.Text, dbcreate.MigrationDB)
+                    ' The drop ended the pooled connections to the database.
+                    SqlClient.SqlConnection.ClearAllPools()
                     Load_Users(True)
                 End Sub)
     End Sub
