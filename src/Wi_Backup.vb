@@ -69,6 +69,7 @@ Public Class Wi_Backup
                 F_List.Items.Add(lvadd)
                 Create_NewTB(CN, MigrationDB, F_List, wiType.Name.Replace(" ", "_"))
             Next
+            CN.Open()
             WorkItemBasic_DBcreate(CN)
         Catch ex As Exception
             Console.Write("Create_WorkItemDB {0}", ex.Message)

@@ -42,6 +42,7 @@ Public Class BackupTests
 		Assert.True(Files.All(Function(R) R("ID") = Ids(0)))
 		Assert.Empty({"alice", Environment.UserName}.Except(Joined("select UserFrom from DB.UserMapping")))
 		Assert.Equal(2, Rows("select count(*) from DB.Workitemmas")(0)(0))
+		OnUI(Sub() Assert.DoesNotContain("Connection", Mymain.RichTextBox1.Text))
 	End Sub
 
 	<Fact>
@@ -217,6 +218,7 @@ Friend Module TestData
 			Mymain.workitems.Checked = Workitems
 			Mymain.Originaldate.Checked = False
 			Mymain.OldRev.Checked = False
+			Mymain.RichTextBox1.Clear()
 			If Restore Then Mymain.SVN2TFSButton.PerformClick() Else Mymain.ANALYZEBUTTON.PerformClick()
 		End Sub)
 	End Sub
