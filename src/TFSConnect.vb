@@ -55,7 +55,11 @@ Public Class TFSConnect
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
 
-        TfsUtil.Connect(ServerName, Protocol, Port, True)
+        Try
+            TfsUtil.Connect(ServerName, Protocol, Port, True)
+        Catch ex As TfsUtil.TFSloginException
+            MsgBox(ex.InnerException.Message)
+        End Try
 
         If TfsUtil.IsServerReady Then
 

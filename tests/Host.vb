@@ -137,6 +137,11 @@ Public Module Host
              End Sub)
     End Sub
 
+    ''' <summary>Clicks a button of a form that is not shown (PerformClick needs it shown).</summary>
+    Public Sub Press(ByVal Button As Button)
+        GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Button, {EventArgs.Empty})
+    End Sub
+
     ''' <summary>Keeps the UI thread's messages flowing until the condition holds (60 s at most).</summary>
     Public Sub Wait(ByVal Condition As Func(Of Boolean))
         Dim Deadline As Date = Now.AddSeconds(60)

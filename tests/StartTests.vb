@@ -22,10 +22,23 @@ Public Class StartTests
         OnUI(Sub()
                  Dim Settings As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Alvetec\myTFS")
                  Settings.SetValue("ConnectionString", "nosql.invalid")
+                 ' As at the start: not connected yet, and the name given reaches no server.
+                 TfsUtil.Disconnect()
                  Using Dialog As New TFSConnect
                      Dialog.Show()
                      Assert.Equal("nosql.invalid", Dialog.Tfsname.Text)
-                     Assert.ThrowsAny(Of TfsUtil.TFSloginException)(Sub() Dialog.btnOK.PerformClick())
+                     ' Hidden, so that the host does not answer it while the failure is shown.
+                     Dialog.Hide()
+                     Dialog.Tfsname.Text = "127.0.0.9"
+                     Dim Seen As Integer = Prompts.Count
+                     MsgBoxAnswer = "OK"
+                     Press(Dialog.btnOK)
+                     MsgBoxAnswer = "No"
+                     Assert.Equal(Seen + 1, Prompts.Count)
+                     Assert.False(TfsUtil.IsServerReady Or TFSConnect.IsServerReady)
+                     Assert.True(Mymain.Visible And Not Dialog.IsDisposed)
+                     Assert.Equal("nosql.invalid", Settings.GetValue("ConnectionString"))
+                     Dialog.Show()
                      Dialog.Tfsname.Text = ""
                      Assert.False(Dialog.btnOK.Enabled)
                      Dialog.Tfsname.Text = TfsHost
@@ -45,8 +58,8 @@ Public Class StartTests
                  MsgBoxAnswer = "OK"
                  Try
                      Using Dialog As New SQLconnect
-                         ' Not shown, so that the host does not answer it: OK is clicked through OnClick.
-                         Dim Click = Sub() GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dialog.btnOK, {EventArgs.Empty})
+                         ' Not shown, so that the host does not answer it.
+                         Dim Click = Sub() Press(Dialog.btnOK)
                          Dialog.DBServer.Text = TfsHost
                          Dialog.OptUser.Checked = True
                          Click()
