@@ -411,6 +411,9 @@ Partial Public Class VC_Restore
             Mymain.Loldproject.Text = ""
             Pbar1.Visible = True
             Pbar1.Value = 0
+            ' The first revision is spooled before the loop, so that every revision starts with
+            ' Move_mainchangeset of its own files.
+            If Mymain.Svnold.Checked = False And Pbar1.Maximum > 0 Then Spool_Revision(RsDataset.Tables(0).Rows(0))
             Dim csRS As DataRow
             For Each csRS In RsDataset.Tables(0).Rows
                 ' Mcsid must be set before the version rows are replayed. Create_Branch,
@@ -419,31 +422,20 @@ Partial Public Class VC_Restore
                 CBar.Text = "C" & CStr(Mcsid)
                 Pbar1.Value += 1
                 If Mymain.Svnold.Checked = False Then
-                    ' From the second row on, the checkout started on the previous pass must
-                    ' finish before this revision's files are used. If Move_mainchangeset reports
+                    ' The checkout started on the previous pass (or before the loop) must finish
+                    ' before this revision's files are used. If Move_mainchangeset reports
                     ' failure, the whole run stops.
-                    If Pbar1.Value > 1 Then
-                        If Move_mainchangeset() = False Then
-                            Exit Sub
-                        End If
-
+                    If Move_mainchangeset() = False Then
+                        Exit Sub
                     End If
                     ' The last row has no following row to prefetch, and Rows(Pbar1.Value) would
                     ' be out of range there.
                     If Not Pbar1.Value = Pbar1.Maximum Then
-                        RecursiveDirectoryDelete(SpoolerPath)
-                        Application.DoEvents()
                         ' Pbar1.Value has already been incremented, so as a zero-based index it
                         ' points at the next row. The spooler is therefore loaded with the files
                         ' of the following revision while this one is replayed. For example, at
                         ' Value 3 the third row is replayed and Rows(3), the fourth, is fetched.
-                        SvnRevision = NVL(RsDataset.Tables(0).Rows(Pbar1.Value).Item("Svnrevision"), 0)
-                        TFSrevision = NVL(RsDataset.Tables(0).Rows(Pbar1.Value).Item("ChangesetID"), 0)
-                        ' Move_mainchangeset skips its wait while this flag is True, so it is
-                        ' cleared for each new checkout.
-                        SVNChangesetmoved = False
-
-                        SvnFilesCheckout.Run(Get_SvnCheckoutFileArgs(SpoolerPath, SvnRevision, TFSrevision))
+                        Spool_Revision(RsDataset.Tables(0).Rows(Pbar1.Value))
                     End If
 
                 End If
@@ -1766,6 +1758,20 @@ Nochangeset:
         Catch ex As Exception
             BasicModule.Add_Errors1("Get_VersionDecrypt " & ex.Message, BasicModule.ErrorColor)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Starts the checkout of a revision's files into the spooler.
+    ''' </summary>
+    Private Shared Sub Spool_Revision(ByVal Row As DataRow)
+        RecursiveDirectoryDelete(SpoolerPath)
+        Application.DoEvents()
+        SvnRevision = NVL(Row.Item("Svnrevision"), 0)
+        TFSrevision = NVL(Row.Item("ChangesetID"), 0)
+        ' Move_mainchangeset skips its wait while this flag is True, so it is cleared for each
+        ' new checkout.
+        SVNChangesetmoved = False
+        SvnFilesCheckout.Run(Get_SvnCheckoutFileArgs(SpoolerPath, SvnRevision, TFSrevision))
     End Sub
 
     ''' <summary>

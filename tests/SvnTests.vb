@@ -20,7 +20,7 @@ Public Class SvnTests
 	Private Shared Function Repo() As String
 		If Directory.Exists(Work) Then Directory.Delete(Work, True)
 		Directory.CreateDirectory(Work)
-		For Each Content In {"a1", "a2", "a3", "b1", "c1"}
+		For Each Content In {"a1", "a2", "a3", "b1", "c1", "c2"}
 			File.WriteAllText(Path.Combine(Work, Content), Content & vbLf)
 		Next
 		Dim Folder = Path.Combine(Work, "repo")
@@ -28,7 +28,7 @@ Public Class SvnTests
 		' r5 is outside the project; r8 deletes the tag, r9 makes it again.
 		Dim Commits = {
 			"CORP\alice|mkdir proj mkdir proj/trunk mkdir proj/trunk/dir mkdir proj/tags mkdir proj/branches put a1 proj/trunk/a.txt put b1 proj/trunk/b.txt put c1 proj/trunk/dir/c.txt",
-			"bob|put a2 proj/trunk/a.txt rm proj/trunk/b.txt propset p v proj/trunk/dir",
+			"bob|put a2 proj/trunk/a.txt rm proj/trunk/b.txt propset p v proj/trunk/dir put c2 proj/trunk/dir/c.txt",
 			"CORP\alice|cp 2 proj/trunk proj/branches/br1",
 			"bob|cp 3 proj/trunk proj/tags/v1:0@b",
 			"bob|mkdir other",
@@ -61,9 +61,9 @@ Public Class SvnTests
 		End Sub)
 	End Sub
 
-	''' <summary>A file's latest content in the team project in TFS.</summary>
-	Private Shared Function TfsFile(Item As String) As String
-		Return Rows("select c.Content from TfsVersionControl.dbo.tbl_Version v inner join TfsVersionControl.dbo.tbl_Content c on c.FileId = v.FileId where v.FullPath = @p0 and v.VersionTo = 2147483647 and v.DeletionId = 0", "$\" & VC_Restore.mProject & "\" & Item & "\").Select(Function(R) Utf8(R(0)).TrimEnd).FirstOrDefault()
+	''' <summary>A file's content in the team project in TFS at a changeset (default: the latest).</summary>
+	Private Shared Function TfsFile(Item As String, Optional Changeset As Integer = Integer.MaxValue) As String
+		Return Rows("select c.Content from TfsVersionControl.dbo.tbl_Version v inner join TfsVersionControl.dbo.tbl_Content c on c.FileId = v.FileId where v.FullPath = @p0 and v.VersionFrom <= @p1 and v.VersionTo >= @p1 and v.DeletionId = 0", "$\" & VC_Restore.mProject & "\" & Item & "\", Changeset).Select(Function(R) Utf8(R(0)).TrimEnd).FirstOrDefault()
 	End Function
 
 	''' <summary>The TFS changeset made for each SVN revision (0: none, -1: not replayed).</summary>
@@ -80,7 +80,9 @@ Public Class SvnTests
 		Assert.True(Made(0) > 0)
 		Assert.Equal(Made.Distinct().OrderBy(Function(Id) Id), Made)
 		' a4.txt is a.txt@5; r5 (not in proj) and r4 made no changeset: the walk back gives r3's a2.
-		Assert.Equal({"a3", "a2", "a2", "c1", Nothing}, {"trunk\a.txt", "trunk\a4.txt", "branches\br1\a.txt", "trunk\dir\d.txt", "trunk\dir\c.txt"}.Select(AddressOf TfsFile))
+		Assert.Equal({"a3", "a2", "a2", "c2", Nothing}, {"trunk\a.txt", "trunk\a4.txt", "branches\br1\a.txt", "trunk\dir\d.txt", "trunk\dir\c.txt"}.Select(Function(Item) TfsFile(Item)))
+		' Each changeset holds its own revision's files: r1's c.txt, edited in r2.
+		Assert.Equal({"c1", "c2"}, {TfsFile("trunk\dir\c.txt", Ids(1)), TfsFile("trunk\dir\c.txt", Ids(2))})
 	End Sub
 
 	<Fact>
@@ -214,7 +216,7 @@ Public Class SvnTests
 	<Fact>
 	Public Sub J15_Cancel_EndsTheCheckoutAndTheMigrationStopsAtTheNextRevision()
 		Prepare("SvnJ15")
-		Dim Pid As Integer
+		Dim Pid, First As Integer
 		OnUI(Sub()
 			Mymain.ANALYZEBUTTON.PerformClick()
 			Dim Watch As New Timer With {.Interval = 5}
@@ -223,7 +225,8 @@ Public Class SvnTests
 					If SvnFilesCheckout.Checkoutprocess Then Pid = SvnFilesCheckout.P.Id
 				Catch
 				End Try
-				If Pid = 0 Then Exit Sub
+				If First = 0 Then First = Pid
+				If Pid = First Then Exit Sub
 				Watch.Stop()
 				Mymain.CancelBUTTON.PerformClick()
 			End Sub
@@ -234,7 +237,7 @@ Public Class SvnTests
 		Assert.NotEqual(0, Pid)
 		Assert.ThrowsAny(Of ArgumentException)(Function() Process.GetProcessById(Pid))
 		Assert.Equal("X", SvnFilesCheckout.MyReport)
-		' The checkout cancelled was r2's, started while r1 was replayed.
+		' The second checkout, r2's, was cancelled while r1 was replayed.
 		Assert.Equal({2, 3, 4, 6, 7, 8, 9}, NewIds().Where(Function(Id) Id.Value = -1).Select(Function(Id) Id.Key).OrderBy(Function(K) K))
 	End Sub
 End Class
