@@ -1332,7 +1332,7 @@ Nochangeset:
         Dim UndoArgsCount As Integer
         Try
             Dim NewServerItem As String
-            NewServerItem = path.Replace(DestinationPath, Mymain.Loldproject.Text)
+            NewServerItem = path.Replace("\", "/").Replace(DestinationPath.Replace("\", "/"), Mymain.Loldproject.Text)
             NewServerItem = NewServerItem.ToString.Replace("\", "/")
             SQLstr = "select * from " & dbcreate.MigrationDB & ".dbo.VersionFile where Type like  '%Branch%' and Changesetid = " & ChangeSetNo & " and Serveritem = '" & NewServerItem.Replace("'", "''") & "'"
             csDataset = Get_DataSet(SQLstr, CN)
