@@ -28,6 +28,12 @@ Partial Class Mymain
         Me.TagPath = New System.Windows.Forms.TextBox()
         Me.Svnuser = New System.Windows.Forms.TextBox()
         Me.Svnpassword = New System.Windows.Forms.TextBox()
+        Me.LabelDBPath = New System.Windows.Forms.Label()
+        Me.LabelSvnProject = New System.Windows.Forms.Label()
+        Me.LabelTagPath = New System.Windows.Forms.Label()
+        Me.LabelSvnuser = New System.Windows.Forms.Label()
+        Me.LabelSvnpassword = New System.Windows.Forms.Label()
+        Me.LabelTFSProject = New System.Windows.Forms.Label()
         Me.SvnTrusted = New System.Windows.Forms.CheckBox()
         Me.Svnold = New System.Windows.Forms.CheckBox()
         Me.workitems = New System.Windows.Forms.CheckBox()
@@ -76,6 +82,11 @@ Partial Class Mymain
         Me.SVN.Controls.Add(Me.Svnpassword)
         Me.SVN.Controls.Add(Me.SvnTrusted)
         Me.SVN.Controls.Add(Me.Svnold)
+        Me.SVN.Controls.Add(Me.LabelDBPath)
+        Me.SVN.Controls.Add(Me.LabelSvnProject)
+        Me.SVN.Controls.Add(Me.LabelTagPath)
+        Me.SVN.Controls.Add(Me.LabelSvnuser)
+        Me.SVN.Controls.Add(Me.LabelSvnpassword)
         Me.SVN.Location = New System.Drawing.Point(4, 22)
         Me.SVN.Name = "SVN"
         Me.SVN.Size = New System.Drawing.Size(552, 124)
@@ -91,35 +102,35 @@ Partial Class Mymain
         '
         'DBPath
         '
-        Me.DBPath.Location = New System.Drawing.Point(8, 10)
+        Me.DBPath.Location = New System.Drawing.Point(8, 16)
         Me.DBPath.Name = "DBPath"
         Me.DBPath.Size = New System.Drawing.Size(260, 20)
         Me.ToolTip1.SetToolTip(Me.DBPath, "SVN repository (path or file:// URL)")
         '
         'SvnProject
         '
-        Me.SvnProject.Location = New System.Drawing.Point(280, 10)
+        Me.SvnProject.Location = New System.Drawing.Point(280, 16)
         Me.SvnProject.Name = "SvnProject"
         Me.SvnProject.Size = New System.Drawing.Size(260, 20)
         Me.ToolTip1.SetToolTip(Me.SvnProject, "SVN project folder")
         '
         'TagPath
         '
-        Me.TagPath.Location = New System.Drawing.Point(8, 40)
+        Me.TagPath.Location = New System.Drawing.Point(8, 56)
         Me.TagPath.Name = "TagPath"
         Me.TagPath.Size = New System.Drawing.Size(260, 20)
         Me.ToolTip1.SetToolTip(Me.TagPath, "Tag folder below the SVN project")
         '
         'Svnuser
         '
-        Me.Svnuser.Location = New System.Drawing.Point(8, 70)
+        Me.Svnuser.Location = New System.Drawing.Point(8, 96)
         Me.Svnuser.Name = "Svnuser"
         Me.Svnuser.Size = New System.Drawing.Size(125, 20)
         Me.ToolTip1.SetToolTip(Me.Svnuser, "SVN user")
         '
         'Svnpassword
         '
-        Me.Svnpassword.Location = New System.Drawing.Point(143, 70)
+        Me.Svnpassword.Location = New System.Drawing.Point(143, 96)
         Me.Svnpassword.Name = "Svnpassword"
         Me.Svnpassword.Size = New System.Drawing.Size(125, 20)
         Me.Svnpassword.UseSystemPasswordChar = True
@@ -127,14 +138,14 @@ Partial Class Mymain
         '
         'SvnTrusted
         '
-        Me.SvnTrusted.Location = New System.Drawing.Point(280, 70)
+        Me.SvnTrusted.Location = New System.Drawing.Point(280, 96)
         Me.SvnTrusted.Name = "SvnTrusted"
         Me.SvnTrusted.Size = New System.Drawing.Size(120, 20)
         Me.SvnTrusted.Text = "Svn Trusted"
         '
         'Svnold
         '
-        Me.Svnold.Location = New System.Drawing.Point(280, 40)
+        Me.Svnold.Location = New System.Drawing.Point(280, 56)
         Me.Svnold.Name = "Svnold"
         Me.Svnold.Size = New System.Drawing.Size(120, 20)
         Me.Svnold.Text = "Svnold"
@@ -148,10 +159,52 @@ Partial Class Mymain
         '
         'TFSProject
         '
-        Me.TFSProject.Location = New System.Drawing.Point(8, 166)
+        Me.TFSProject.Location = New System.Drawing.Point(80, 166)
         Me.TFSProject.Name = "TFSProject"
-        Me.TFSProject.Size = New System.Drawing.Size(260, 20)
+        Me.TFSProject.Size = New System.Drawing.Size(188, 20)
         Me.ToolTip1.SetToolTip(Me.TFSProject, "TFS team project")
+        '
+        'LabelDBPath
+        '
+        Me.LabelDBPath.Location = New System.Drawing.Point(8, 2)
+        Me.LabelDBPath.Name = "LabelDBPath"
+        Me.LabelDBPath.Size = New System.Drawing.Size(260, 14)
+        Me.LabelDBPath.Text = "SVN repository"
+        '
+        'LabelSvnProject
+        '
+        Me.LabelSvnProject.Location = New System.Drawing.Point(280, 2)
+        Me.LabelSvnProject.Name = "LabelSvnProject"
+        Me.LabelSvnProject.Size = New System.Drawing.Size(260, 14)
+        Me.LabelSvnProject.Text = "SVN project"
+        '
+        'LabelTagPath
+        '
+        Me.LabelTagPath.Location = New System.Drawing.Point(8, 42)
+        Me.LabelTagPath.Name = "LabelTagPath"
+        Me.LabelTagPath.Size = New System.Drawing.Size(260, 14)
+        Me.LabelTagPath.Text = "Tag path"
+        '
+        'LabelSvnuser
+        '
+        Me.LabelSvnuser.Location = New System.Drawing.Point(8, 82)
+        Me.LabelSvnuser.Name = "LabelSvnuser"
+        Me.LabelSvnuser.Size = New System.Drawing.Size(125, 14)
+        Me.LabelSvnuser.Text = "SVN user"
+        '
+        'LabelSvnpassword
+        '
+        Me.LabelSvnpassword.Location = New System.Drawing.Point(143, 82)
+        Me.LabelSvnpassword.Name = "LabelSvnpassword"
+        Me.LabelSvnpassword.Size = New System.Drawing.Size(125, 14)
+        Me.LabelSvnpassword.Text = "SVN password"
+        '
+        'LabelTFSProject
+        '
+        Me.LabelTFSProject.Location = New System.Drawing.Point(8, 169)
+        Me.LabelTFSProject.Name = "LabelTFSProject"
+        Me.LabelTFSProject.Size = New System.Drawing.Size(70, 14)
+        Me.LabelTFSProject.Text = "TFS project"
         '
         'OldRev
         '
@@ -214,6 +267,7 @@ Partial Class Mymain
         '
         Me.Fuser.Location = New System.Drawing.Point(8, 228)
         Me.Fuser.Name = "Fuser"
+        Me.Fuser.AllowUserToAddRows = False
         Me.Fuser.Size = New System.Drawing.Size(560, 110)
         '
         'RichTextBox1
@@ -280,6 +334,7 @@ Partial Class Mymain
         Me.ClientSize = New System.Drawing.Size(576, 564)
         Me.Controls.Add(Me.TabControl1)
         Me.Controls.Add(Me.TFSProject)
+        Me.Controls.Add(Me.LabelTFSProject)
         Me.Controls.Add(Me.OldRev)
         Me.Controls.Add(Me.Originaldate)
         Me.Controls.Add(Me.ShortPath)
@@ -320,6 +375,12 @@ Partial Class Mymain
     Friend WithEvents TagPath As System.Windows.Forms.TextBox
     Friend WithEvents Svnuser As System.Windows.Forms.TextBox
     Friend WithEvents Svnpassword As System.Windows.Forms.TextBox
+    Friend WithEvents LabelDBPath As System.Windows.Forms.Label
+    Friend WithEvents LabelSvnProject As System.Windows.Forms.Label
+    Friend WithEvents LabelTagPath As System.Windows.Forms.Label
+    Friend WithEvents LabelSvnuser As System.Windows.Forms.Label
+    Friend WithEvents LabelSvnpassword As System.Windows.Forms.Label
+    Friend WithEvents LabelTFSProject As System.Windows.Forms.Label
     Friend WithEvents SvnTrusted As System.Windows.Forms.CheckBox
     Friend WithEvents Svnold As System.Windows.Forms.CheckBox
     Friend WithEvents workitems As System.Windows.Forms.CheckBox

@@ -83,6 +83,7 @@ Public Class Mymain
                             VC_Restore.Add_Users()
                         Else
                             VC_Backup.Start()
+                            VC_Restore.Add_Users()
                             If workitems.Checked Then Wi_Backup.start()
                         End If
                     End If

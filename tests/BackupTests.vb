@@ -13,6 +13,7 @@ Public Class BackupTests
 		Dim Sets = Rows("select ChangeSetId, Committer from DB.tbl_ChangeSet order by ChangeSetId")
 		Assert.Equal(Ids, Sets.Select(Function(R) CInt(R(0))))
 		Assert.Equal(Environment.UserName, Sets(0)(1))
+		Assert.Equal({Environment.UserName}, Joined("select UserFrom from DB.UserMapping"))
 		Dim Vf = Rows("select ChangeSetId, Type, ServerItem, BranchFromPath, FileContent from DB.versionfile")
 		Dim Row = Function(N As Integer, Item As String) Vf.Single(Function(R) R(0) = Ids(N) AndAlso R(2) = "$/" & P & Item)
 		Assert.Equal({"Add, Encoding", "Edit", "Rename", "Branch", "Delete"}, {Row(0, "")(1), Row(2, "/a.txt")(1), Row(2, "/lib/c.txt")(1), Row(3, "/lib2/c.txt")(1), Row(4, "/a.txt")(1)})
@@ -60,8 +61,16 @@ Public Class BackupTests
 		Job(False, False)
 		Dim Before = Snapshot(P)
 		MoveDb(P)
+		' The committer, mapped in the grid, owns the restored changesets.
+		OnUI(Sub()
+			Mymain.ActiveControl = Mymain.TFSProject
+			Mymain.ActiveControl = Mymain.Fuser
+			CType(Mymain.Fuser.DataSource, DataTable).Select("UserFrom = '" & Environment.UserName & "'").Single()("UserToId") = "restorer"
+		End Sub)
 		Job(True, False)
 		Assert.Equal(Before, Snapshot(P))
+		Dim Vcs As VersionControlServer = TfsUtil.m_TFS.GetService(GetType(VersionControlServer))
+		Assert.Equal({"restorer"}, Vcs.QueryHistory("$/" & P, VersionSpec.Latest, 0, RecursionType.Full, Nothing, Nothing, Nothing, Integer.MaxValue, False, False).Cast(Of Changeset).Select(Function(C) C.Committer).Distinct())
 	End Sub
 
 	<Fact>

@@ -111,6 +111,8 @@ Public Class SvnTests
 		Dim Started = Now.AddSeconds(-1)
 		OnUI(Sub()
 			Mymain.ANALYZEBUTTON.PerformClick()
+			' The grid has no new row at its foot: the mapping rows are the program's to add.
+			Assert.Equal(CType(Mymain.Fuser.DataSource, DataTable).Rows.Count, Mymain.Fuser.Rows.Count)
 			Dim Alice = CType(Mymain.Fuser.DataSource, DataTable).Select("UserFrom = 'alice'")(0)
 			Alice("UserToId") = "alice2"
 			Alice("UserToName") = "Alice Two"
