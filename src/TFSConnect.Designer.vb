@@ -44,7 +44,6 @@ Partial Class TFSConnect
         '
         'btnOK
         '
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnOK.Enabled = False
         Me.btnOK.Location = New System.Drawing.Point(200, 148)
         Me.btnOK.Name = "btnOK"

@@ -37,6 +37,7 @@ Public Class StartTests
                      Assert.Equal(Seen + 1, Prompts.Count)
                      Assert.False(TfsUtil.IsServerReady Or TFSConnect.IsServerReady)
                      Assert.True(Mymain.Visible And Not Dialog.IsDisposed)
+                     Assert.Equal(DialogResult.None, Dialog.DialogResult)
                      Assert.Equal("nosql.invalid", Settings.GetValue("ConnectionString"))
                      Dialog.Show()
                      Dialog.Tfsname.Text = ""
@@ -66,6 +67,7 @@ Public Class StartTests
                          Assert.Equal(Seen + 1, Prompts.Count)
                          Assert.False(SQLconnect.IsServerReady)
                          Assert.Equal("", Dialog.SQLConStr.Text)
+                         Assert.Equal(DialogResult.None, Dialog.DialogResult)
                          Dialog.UsernameTextBox.Text = "sa"
                          Click()
                          Assert.True(SQLconnect.IsServerReady)
