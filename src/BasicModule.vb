@@ -97,6 +97,7 @@ Module BasicModule
 		Dim i As Integer
 
 		sourcedi.Attributes = IO.FileAttributes.Normal
+		destinationdi.Create()
 		Dim fiArray As IO.DirectoryInfo() = sourcedi.GetDirectories()
 		' Resursivity
 		i = 0
@@ -139,6 +140,7 @@ Module BasicModule
 			System.IO.File.SetAttributes(mFileName, IO.FileAttributes.Normal)
 		Catch ex As Exception
 			Console.Write("< File Create > {0}", ex.Message)
+			Throw
 		Finally
 		End Try
 
@@ -194,7 +196,9 @@ Module BasicModule
 			fstream.Close()
 		Catch ex As Exception
 			Console.Write("< File Convert > {0} " + ex.Message)
+			Throw
 		Finally
+			If fstream IsNot Nothing Then fstream.Close()
 		End Try
 	End Sub
 	Public Function Get_NextWord(ByRef mStr As String, Optional ByVal mSep As String = ",") As String
@@ -203,9 +207,8 @@ Module BasicModule
 			Get_NextWord = Trim(Mid(mStr, 1, mPos - 1))
 			mStr = Mid(mStr, mPos + 1)
 		ElseIf mPos = 1 Then
-			mStr = ""
-			Get_NextWord = Trim(mStr)
-			mStr = ""
+			Get_NextWord = ""
+			mStr = Mid(mStr, mPos + 1)
 		Else
 			Get_NextWord = Trim(mStr)
 			mStr = ""
@@ -213,8 +216,9 @@ Module BasicModule
 	End Function
 
 	Public Sub Convert_FileToBinary(ByVal RS As DataRow, ByVal mFileName As String)
+		Dim fstream As FileStream = Nothing
 		Try
-			Dim fstream As FileStream = New System.IO.FileStream(mFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+			fstream = New System.IO.FileStream(mFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
 
 			Dim br As BinaryReader = New BinaryReader(fstream)
 
@@ -223,7 +227,11 @@ Module BasicModule
 			End If
 			br.Close()
 		Catch ex As Exception
-
+			' A folder or a deleted item has no file to read; a file that is there and cannot be
+			' read is reported.
+			If IO.File.Exists(mFileName) Then Add_Errors1("< File Read > " & mFileName & " " & ex.Message, ErrorColor)
+		Finally
+			If fstream IsNot Nothing Then fstream.Close()
 		End Try
 	End Sub
 

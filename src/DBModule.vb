@@ -12,10 +12,10 @@ Module DBModule
             Server.Databases.Refresh()
             Dim DB As Microsoft.SqlServer.Management.Smo.Database = Server.Databases(DBname)
             ' Each table is cleared on its own, row by row, leaving the schema in place, so one
-            ' failure does not stop the rest.
+            ' failure does not stop the rest. Database, schema and table are named in brackets.
             For Each Tbl As Table In DB.Tables
                 Try
-                    Qryexe("delete from " & Tbl.Name, CN)
+                    Qryexe("delete from [" & Replace(DBname, "]", "]]") & "].[" & Replace(Tbl.Schema, "]", "]]") & "].[" & Replace(Tbl.Name, "]", "]]") & "]", CN)
                 Catch ex As Exception
                     Console.Write(ex.Message)
                 End Try
@@ -139,11 +139,13 @@ Module DBModule
                 mType = DataType.UniqueIdentifier
             Case "System.DateTime"
                 mType = DataType.DateTime
-            ' Byte arrays and booleans both map to tinyint.
-            Case "System.Byte[]", "System.Boolean"
+            ' Booleans map to tinyint, byte arrays to image.
+            Case "System.Boolean"
                 mType = DataType.TinyInt
+            Case "System.Byte[]"
+                mType = DataType.Image
             Case "System.Double"
-                mType = DataType.Real
+                mType = DataType.Float
             Case Else
                 MsgBox(mdataType)
         End Select

@@ -38,7 +38,7 @@ Public Class SQLconnect
             Me.Close()
             dbConn = Nothing
             DBserverValidated = True
-        Catch ex As SqlException
+        Catch ex As Exception
             MsgBox(ex.Message)
         Finally
             Cursor.Current = Cursors.Default
@@ -61,7 +61,11 @@ Public Class SQLconnect
             If optTrusted.Checked Then
                 Return "Trusted_Connection=True;"
             Else
-                Return "User Id=" & UsernameTextBox.Text & ";Password=" & PasswordTextBox.Text & ";"
+                ' Values with a semicolon or quote are quoted as the connection string needs.
+                Dim Login As New System.Text.StringBuilder
+                Common.DbConnectionStringBuilder.AppendKeyValuePair(Login, "User Id", UsernameTextBox.Text)
+                Common.DbConnectionStringBuilder.AppendKeyValuePair(Login, "Password", PasswordTextBox.Text)
+                Return Login.ToString & ";"
             End If
         End Get
     End Property

@@ -57,6 +57,8 @@ Public Class SvnFilesCheckout
     Private Shared Sub ProcessFinished()
         'if we want to know when the process is finished  so that parentprocess flag can be toggled
         Try
+            ' The last output and error lines are read before the checkout counts as ended.
+            P.WaitForExit()
             Checkoutprocess = False
             P.Close()
             P = Nothing

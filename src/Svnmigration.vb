@@ -45,12 +45,15 @@ Public Class Svnmigration
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            ' A tool that did not start leaves nothing to stop, so the button closes the window.
+            P = Nothing
         End Try
     End Sub
     Private Sub ProcessFinished(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
             ' Exited is raised off the UI thread; if the form is already gone, Invoke fails and is
-            ' ignored.
+            ' ignored. The tool's last output and error lines are read before it is closed.
+            P.WaitForExit()
             Me.Invoke(New MethodInvoker(AddressOf ProcessFinished))
         Catch ex As Exception
 
@@ -134,10 +137,10 @@ Public Class Svnmigration
     Private Sub Check_process()
         Try
             If Not IsNothing(P) Then
-                ' Ctrl+C is tried first; Kill is used only if the event cannot be sent.
-                If Not GenerateConsoleCtrlEvent(0, P.Id) Then
-                    P.Kill()
-                End If
+                ' Ctrl+C is tried first. It does not reach a process group given by id, so Kill
+                ' follows it.
+                GenerateConsoleCtrlEvent(0, P.Id)
+                P.Kill()
             Else
                 ' P is cleared once the tool exits, so the same button then closes the window.
                 Me.DialogResult = Windows.Forms.DialogResult.OK

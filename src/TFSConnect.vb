@@ -95,6 +95,8 @@ Public Class TFSConnect
 
         Dim licenseString As Object
         Try
+            ' The key of the previous showing is closed before it is opened again.
+            If m_settingsKey IsNot Nothing Then m_settingsKey.Close()
             m_settingsKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Alvetec\myTFS")
 
             licenseString = m_settingsKey.GetValue("ConnectionString")

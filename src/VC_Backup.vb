@@ -10,8 +10,8 @@ Imports System.Data.SqlClient
 Public Class VC_Backup
     Shared Sqlstr As String
     ''' <summary>
-    ''' Shared initializers run once, on first use of the class, so these hold the form's values
-    ''' from that moment and later edits on the form are not seen.
+    ''' Shared initializers run once, on first use of the class; Start takes the form's project,
+    ''' server and connection again each time it runs.
     ''' </summary>
     Public Shared Pbar1 As ProgressBar = Mymain.Pbar1
     Public Shared CBar As Label = Mymain.Cbar
@@ -31,6 +31,9 @@ Public Class VC_Backup
     Public Shared Sub Start()
 
         Dim vcs As VersionControlServer
+        Tfs = TfsUtil.m_TFS
+        mProject = Mymain.TFSProject.Text
+        SqlConStr = SQLconnect.SQLConStr.Text
         vcs = DirectCast(Tfs.GetService(GetType(VersionControlServer)), VersionControlServer)
 
         Dim sortedCSets As New SortedList(Of Integer, Changeset)()
@@ -80,13 +83,11 @@ Public Class VC_Backup
             Sqlstr = "select * from TfsVersionControl.dbo.tbl_ChangeSet where changesetid in " & idList
             DBModule.Bulk_copy(SqlConStr, SqlConStr, Sqlstr, dbcreate.MigrationDB & ".dbo.tbl_ChangeSet", True, False)
             CSdataset = New DataSet()
-            ' Clearing versionfile makes a rerun replace the rows rather than add to them. The
-            ' select then fills the empty table only to get its schema for NewRow.
-            Sqlstr = "delete from " & dbcreate.MigrationDB & ".dbo.versionfile"
-            Qryexe(Sqlstr, CN)
+            ' The select only reads versionfile's schema for NewRow. Its rows are cleared just
+            ' before the new ones are written, so a rerun replaces them and a failed run keeps them.
             Sqlstr = "select * from " & dbcreate.MigrationDB & ".dbo.versionfile"
             dataAdapter = MyUsqlAdapter(Sqlstr, CN)
-            dataAdapter.Fill(CSdataset)
+            dataAdapter.FillSchema(CSdataset, SchemaType.Mapped)
 
             ' Loop through the changeset list (changesets are sorted oldest to newest).
             Pbar1.Maximum = sortedCSets.Keys.Count
@@ -114,10 +115,10 @@ Public Class VC_Backup
                 For Each ch As Change In changeset.Changes
                     Dim bNeedAdd As Boolean = False
                     Dim wfServer As WorkingFolder = workspace.GetWorkingFolderForServerItem(ch.Item.ServerItem)
-                    ' Changes whose path contains the last stored Delete path are skipped, so one
+                    ' Changes whose path lies under the last stored Delete path are skipped, so one
                     ' Delete row stands for a deleted folder's children. Skipped rows do not reset
                     ' the last path, so a run of children all match it.
-                    If lastProcessTYP = "Delete" And InStr(1, wfServer.ServerItem.ToString, lastProcessSRVITM) > 0 Then
+                    If lastProcessTYP = "Delete" And InStr(1, wfServer.ServerItem.ToString, lastProcessSRVITM & "/") = 1 Then
                         Continue For
                     End If
                     csnumber = csnumber + 1
@@ -133,9 +134,9 @@ Public Class VC_Backup
                     lastProcessTYP = CR("Type")
                     lastProcessSRVITM = CR("ServerItem")
                 ' A combined "Edit, Rename" becomes two rows: an Edit at the item's previous path,
-                ' then the rename at the new path. Mid from 7 cuts "Edit, Rename" to "Rename". The
-                ' lookup needs the item to have been stored by an earlier change.
-                If InStr(ch.ChangeType.ToString(), "Edit, Rename", CompareMethod.Text) > 0 Then
+                ' then the rename at the new path. Mid from 7 cuts "Edit, Rename" to "Rename". An
+                ' item moved in from outside the project has no previous path here and stays one row.
+                If InStr(ch.ChangeType.ToString(), "Edit, Rename", CompareMethod.Text) > 0 And versionMappings.ContainsKey(CR("itemid")) Then
                     CR("Type") = "Edit"
                     CR("serveritem") = versionMappings(CR("itemid")).serverItem
                     CSdataset.Tables(0).Rows.Add(CR)
@@ -151,8 +152,8 @@ Public Class VC_Backup
                 End If
 
                     ' versionMappings still holds the path from before this change, because it is
-                    ' updated only after the row is added.
-                    If (InStr(CR("Type"), "Rename", CompareMethod.Text) > 0) Then
+                    ' updated only after the row is added. Without one, BranchFromPath stays empty.
+                    If (InStr(CR("Type"), "Rename", CompareMethod.Text) > 0) And versionMappings.ContainsKey(CR("itemid")) Then
                         CR("BranchFromPath") = versionMappings(CR("itemid")).serverItem
                     End If
                     ' The branch source is read from the server database, because the change
@@ -193,18 +194,20 @@ Public Class VC_Backup
             Next
             ' All rows are written in one Update, so a failure earlier in the loop saves no
             ' versionfile rows.
+            Sqlstr = "delete from " & dbcreate.MigrationDB & ".dbo.versionfile"
+            Qryexe(Sqlstr, CN)
             dataAdapter.Update(CSdataset)
             Pbar1.Visible = False
 
             Insert_DirectData()
 
         Catch ex As Exception
-            ' Errors are only written to the console. Start returns normally and Finally still
+            ' Errors are shown in the main window. Start returns normally and Finally still
             ' cleans up.
-            Console.Write("Version Start {0}", ex.Message)
+            Add_Errors1("Version Start " & ex.Message, ErrorColor)
         Finally
             dataAdapter = Nothing
-            CN.Close()
+            If CN IsNot Nothing Then CN.Close()
             Cursor.Current = Cursors.WaitCursor
             CBar.Text = "Please Wait..."
             Application.DoEvents()
@@ -289,8 +292,9 @@ Public Class VC_Backup
             DBModule.Bulk_copy(SqlConStr, SqlConStr, Sqlstr, dbcreate.MigrationDB & ".dbo.tbl_MergeHistory", True, False)
 
         Catch ex As Exception
-            ' A failure stops the remaining copies, and tables already copied are kept.
-            Console.Write("Inser Data {0}", ex.Message)
+            ' A failure stops the remaining copies, and tables already copied are kept. It is
+            ' shown in the main window.
+            Add_Errors1("Inser Data " & ex.Message, ErrorColor)
         Finally
             dataAdapter = Nothing
         End Try

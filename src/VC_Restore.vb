@@ -14,8 +14,8 @@ Partial Public Class VC_Restore
     End Structure
 
     ''' <summary>
-    ''' Shared initializers run once when the class is first used. Later edits to these form fields
-    ''' do not reach this class.
+    ''' Shared initializers run once when the class is first used; Start takes these form fields
+    ''' again each time it runs.
     ''' </summary>
     Public Shared Pbar1 As ProgressBar = Mymain.Pbar1
     Public Shared CBar As Label = Mymain.Cbar
@@ -326,6 +326,10 @@ Partial Public Class VC_Restore
 
     Public Shared Sub Start()
 
+        Tfs = TfsUtil.m_TFS
+        mProject = Mymain.TFSProject.Text
+        SqlConStr = SQLconnect.SQLConStr.Text
+        NewCSno.Clear()
         VCS = CType(Tfs.GetService(GetType(VersionControlServer)), VersionControlServer)
         Dim RevisionExist As New Dictionary(Of String, Integer)
         Dim WorkNo As Integer
@@ -969,7 +973,7 @@ Nochangeset:
                 ' something. When nothing is undone, the branch is logged instead.
                 If MResult = 0 Then
                     MResult = Undo_Items(RS)
-                    If MResult <> 0 Then
+                    If MResult > 0 Then
                         Create_Branch(mBranch, RS, mlocalpath, mcstype)
                         Exit Sub
                     End If
@@ -1089,8 +1093,8 @@ Nochangeset:
                 VC_Errors("Date Stamp " & ex.Message, csRS, WarningColor)
             End If
             ' On an "already exists" error, pending changes whose server item already exists are
-            ' undone and the check-in is run again. Any other error undoes all pending changes so
-            ' the next revision starts empty.
+            ' undone and the check-in is run again. When none exists, or on any other error, all
+            ' pending changes are undone so the next revision starts empty.
             Try
                 If InStr(mStr, "already exists", CompareMethod.Text) > 0 Then
                     Dim items() As PendingChange
@@ -1104,8 +1108,10 @@ Nochangeset:
                     Next
                     If MResult <> -1 Then
 
-                        PendingCheckIN(csRS)
+                        ChangeSetNo = PendingCheckIN(csRS)
                         Return ChangeSetNo
+                    Else
+                        WS.Undo(WS.GetPendingChanges())
                     End If
                 Else
                     Dim allPendingChanges() As PendingChange
@@ -1341,6 +1347,7 @@ Nochangeset:
                     UndoArgsCount = 0
                 Else
                     UndoArgsCount = UBound(UnDoItems)
+                    If UnDoItems(UndoArgsCount) <> "" Then UndoArgsCount += 1
                 End If
 
                 ReDim Preserve UnDoItems(UndoArgsCount)

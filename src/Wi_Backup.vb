@@ -9,8 +9,8 @@ Imports MigrationTool.dbcreate
 Public Class Wi_Backup
 
     ''' <summary>
-    ''' Shared initializers run once, when the class is first used. Later edits to the project box
-    ''' or connection text are not picked up.
+    ''' Shared initializers run once, when the class is first used; start takes the project box,
+    ''' server and connection text again each time it runs.
     ''' </summary>
     Public Shared Pbar1 As ProgressBar = Mymain.Pbar1
     Public Shared CBar As Label = Mymain.Cbar
@@ -22,6 +22,9 @@ Public Class Wi_Backup
 
     Private Shared SQLstr As String
     Public Shared Sub start()
+        Tfs = TfsUtil.m_TFS
+        mProject = Mymain.TFSProject.Text
+        SqlConStr = SQLconnect.SQLConStr.Text
         Try
             ' Only CN points at the migration database. SqlConStr stays without a catalog for
             ' source queries, which use fully qualified names.
@@ -32,7 +35,7 @@ Public Class Wi_Backup
             Create_WorkitemDB()
             Start_BackUp()
         Catch ex As Exception
-            Console.Write("Start {0}", ex.Message)
+            Add_Errors1("Start " & ex.Message, ErrorColor)
         Finally
             If CN IsNot Nothing Then CN.Close()
         End Try
@@ -99,10 +102,9 @@ Public Class Wi_Backup
                 For Each Rev As Revision In wiT.Revisions
                     Update_WorkItem(M_wiStore, Rev.WorkItem.Type.Name.Replace(" ", "_"), Rev.Fields)
                 Next
-                ' Links are copied inside Up_WI_Attachments after the file rows, so they are
-                ' copied only for items with at least one attached file that also has matching
-                ' file rows.
-                If wiT.AttachedFileCount > 0 Then
+                ' Links are copied inside Up_WI_Attachments after the file rows, for items with
+                ' attached files, hyperlinks, external or related links.
+                If wiT.AttachedFileCount > 0 Or wiT.HyperLinkCount > 0 Or wiT.ExternalLinkCount > 0 Or wiT.RelatedLinkCount > 0 Then
                     Up_WI_Attachments(wiT.Id)
                 End If
             Next
@@ -143,16 +145,16 @@ Public Class Wi_Backup
             M_DA.Fill(MyDS)
             dRow = MyDS.Tables(0).NewRow
             For Each Fd In Flds
-                ' Fields that are empty keep DBNull. A field with no matching column throws, and
-                ' that revision row is lost.
-                If Fd.Value <> Nothing Then
+                ' Fields that are empty keep DBNull; zero and False are stored. A field with no
+                ' matching column throws, and that revision row is lost and reported.
+                If Fd.Value IsNot Nothing AndAlso Fd.Value.ToString <> "" Then
                     dRow(Fd.Name) = Fd.Value
                 End If
             Next
             MyDS.Tables(0).Rows.Add(dRow)
             M_DA.Update(MyDS)
         Catch ex As Exception
-            Console.Write("Update_workItem {0}", ex.Message)
+            Add_Errors1("Update_workItem " & ex.Message, ErrorColor)
         Finally
             M_DA = Nothing
         End Try
@@ -169,8 +171,6 @@ Public Class Wi_Backup
         Try
             SQLstr = (" select * from TfsWorkItemTracking.dbo.WorkItemFiles where FLDID in (50,51,58) and id = " & mWid)
             MyNewDS = Get_DataSet(SQLstr, SqlConStr)
-            ' Leaving here also skips the link copy further down.
-            If MyNewDS.Tables(0).Rows.Count <= 0 Then Exit Sub
 
             SQLstr = "select * from " & MigrationDB & ".dbo.WorkItemFiles order by Addeddate"
 
@@ -291,7 +291,7 @@ Public Class Wi_Backup
                     Select Case DC.ToString.ToUpper
                         ' These names only match columns named after field display names. Empty
                         ' values are skipped.
-                        Case "CHANGED BY", "ACTIVATED BY", "ASSIGNED TO", "CLOSED BY", "AUTHORISED AS", "CREATED BY", "RESOLVED BY"
+                        Case "CHANGED BY", "ACTIVATED BY", "ASSIGNED TO", "CLOSED BY", "AUTHORISED AS", "AUTHORIZED AS", "CREATED BY", "RESOLVED BY"
                             If dr(DC.ToString).ToString <> "" Then
                                 MyrowNew = MyUserDS.Tables(0).NewRow
                                 MyrowNew("UserFrom") = dr(DC.ToString)

@@ -7,8 +7,8 @@ Imports System.Runtime.InteropServices
 Public Class Wi_Restore
 
     ''' <summary>
-    ''' Shared initializers run once, on first use of the class, so these hold the form values and
-    ''' connection text from that moment; later edits on the form are not seen.
+    ''' Shared initializers run once, on first use of the class; Start takes the form values and
+    ''' connection text again each time it runs.
     ''' </summary>
     Public Shared Pbar1 As System.Windows.Forms.ProgressBar = Mymain.Pbar1
     Public Shared CBar As System.Windows.Forms.Label = Mymain.Cbar
@@ -62,6 +62,9 @@ Public Class Wi_Restore
         Dim Revdate As Date
         Dim strExport As String = Nothing
         Dim BlankReason As Boolean = False
+        Tfs = TfsUtil.m_TFS
+        mProject = Mymain.TFSProject.Text
+        SqlConStr = SQLconnect.SQLConStr.Text
         Try
             M_wiStore = Tfs.GetService(GetType(WorkItemStore))
             Dim wItypes As WorkItemTypeCollection = M_wiStore.Projects(mProject).WorkItemTypes
@@ -166,7 +169,8 @@ Public Class Wi_Restore
                         ' they land in the same revision.
                         Links_Attachments(WorkItem1, rowItem)
                         Save_WItem(Revdate, WorkItem1)
-                        If rowItem("Rev") = 1 Then
+                        ' An item whose save failed has no id yet, and no newId is recorded for it.
+                        If rowItem("Rev") = 1 And WorkItem1.Id <> 0 Then
                             CBar.Text = ITem1.Name & "< SuccesFully Created Workitem " & rowItem("id") & " To " & WorkItem1.Id & " >"
                             ' The new server id is recorded on the first save so later revisions,
                             ' and Related_WorkItemLink, can find the item under its new id.
@@ -273,19 +277,19 @@ Public Class Wi_Restore
                 CBar.Text = "Related Work Item Migration " & myRow("newid")
                 Pbar1.Value += 1
                 Application.DoEvents()
+                ' A link from an item that was not created (no newid) is skipped.
+                If NVL(myRow("newid"), 0) = 0 Then Continue For
                 SQLstr = "select id from workitem where Id  =" & myRow("newid")
                 Dim qw As WorkItemCollection = M_wiStore.Query(SQLstr)
-                ' Assumes the newid was saved; an empty result throws and ends the whole link pass
-                ' through the Catch below.
                 Dim twi As WorkItem = qw(0)
                 twi.Open()
                 CBar.Text = ""
                 SQLstr = "select newid from workitemmas where id = " & myRow("loid")
                 tDataset = Get_DataSet(SQLstr, CN)
 
-                ' When the linked item has no row in workitemmas, the link is written into the
-                ' description as text instead.
-                If tDataset.Tables(0).Rows.Count > 0 Then ' For Purge
+                ' When the linked item has no row in workitemmas, or was not created, the link is
+                ' written into the description as text instead.
+                If tDataset.Tables(0).Rows.Count > 0 AndAlso NVL(tDataset.Tables(0).Rows(0).Item("Newid"), 0) <> 0 Then ' For Purge
                     Dim li_new As LinkCollection = twi.Links
                     Dim li As New RelatedLink(CInt(tDataset.Tables(0).Rows(0).Item("Newid")))
                     li.Comment = myRow.Item("comment") & "<" & myRow.Item("ADDEDDATE") & ">"
@@ -320,19 +324,24 @@ Public Class Wi_Restore
                 CBar.Text = ""
                 ' 50 is an attachment, 51 a hyperlink, and 58 a version control link. Version
                 ' control links are only listed in the description.
-                Select Case myRow.Item("fldid").ToString
-                    Case "50"
-                        '\\It's Attachment
-                        WorkItem_Attachment(myRow, wi)
-                    Case "51"
-                        Dim li_new As LinkCollection = wi.Links
-                        Dim li As New Hyperlink(myRow.Item("FilePath").ToString)
-                        li.Comment = myRow.Item("comment").ToString
-                        li_new.Add(li)
-                        CBar.Text = "HyperLick Workitem Link "
-                    Case "58"
-                        StrError = StrError & vbCr & " Version Control Links " & myRow.Item("Filepath").ToString & " <" & myRow.Item("Comment").ToString & "> <" & myRow.Item("Addeddate").ToString & ">"
-                End Select
+                Try
+                    Select Case myRow.Item("fldid").ToString
+                        Case "50"
+                            '\\It's Attachment
+                            WorkItem_Attachment(myRow, wi)
+                        Case "51"
+                            Dim li_new As LinkCollection = wi.Links
+                            Dim li As New Hyperlink(myRow.Item("FilePath").ToString)
+                            li.Comment = myRow.Item("comment").ToString
+                            li_new.Add(li)
+                            CBar.Text = "HyperLick Workitem Link "
+                        Case "58"
+                            StrError = StrError & vbCr & " Version Control Links " & myRow.Item("Filepath").ToString & " <" & myRow.Item("Comment").ToString & "> <" & myRow.Item("Addeddate").ToString & ">"
+                    End Select
+                Catch ex As Exception
+                    ' One failed link or attachment does not drop the others of this revision.
+                    MsgBox(ex.Message)
+                End Try
                 If CBar.Text <> "" Then
                     CBar.Text = CBar.Text & " Done"
                     Application.DoEvents()
@@ -357,11 +366,11 @@ Public Class Wi_Restore
                 Convert_BinaryToFile(RS.Item("filecontent"), RS.Item("OriginalName"))
                 ' The attachment is built from a file path equal to OriginalName, so that file
                 ' must exist before this line. The call above receives the content and that name.
-                Dim att As Attachment = New Attachment(RS.Item("OriginalName").ToString, RS.Item("comment"))
+                Dim att As Attachment = New Attachment(RS.Item("OriginalName").ToString, RS.Item("comment").ToString)
                 Dim attcol As AttachmentCollection = wi.Attachments
                 attcol.Add(att)
             Catch EX As Exception
-                CBar.Text = EX.Message
+                MsgBox(EX.Message)
             End Try
         End If
     End Sub

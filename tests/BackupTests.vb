@@ -8,7 +8,22 @@ Public Class BackupTests
 	<Fact>
 	Public Sub J10_Analyze_BacksUpEveryChangeWithContentsBranchesRenamesAndTables()
 		Dim P = NewProject("BkVc")
-		Dim Ids = MakeHistory(P)
+		Dim Ids = MakeHistory(P).ToList()
+		' lib is deleted as lib2/c.txt is edited; then x.txt is moved in from another project.
+		InWorkspace(P, Sub(Ws, Local)
+			Ws.Get()
+			Ws.PendDelete(Path.Combine(Local, "lib"), RecursionType.Full)
+			Ws.PendEdit(Path.Combine(Local, "lib2", "c.txt"))
+			File.WriteAllText(Path.Combine(Local, "lib2", "c.txt"), "sea")
+			Ids.Add(Ws.CheckIn(Ws.GetPendingChanges, Nothing, "prune", Nothing, Nothing, Nothing))
+		End Sub)
+		InWorkspace(P & "x", Sub(Ws, Local)
+			File.WriteAllText(Path.Combine(Local, "x.txt"), "ex")
+			Ws.PendAdd(Local, True)
+			Ws.CheckIn(Ws.GetPendingChanges, Nothing, "other", Nothing, Nothing, Nothing)
+			Ws.PendRename("$/" & P & "x/x.txt", "$/" & P & "/x.txt")
+			Ids.Add(Ws.CheckIn(Ws.GetPendingChanges, Nothing, "move in", Nothing, Nothing, Nothing))
+		End Sub)
 		Job(False, False)
 		Dim Sets = Rows("select ChangeSetId, Committer from DB.tbl_ChangeSet order by ChangeSetId")
 		Assert.Equal(Ids, Sets.Select(Function(R) CInt(R(0))))
@@ -20,9 +35,11 @@ Public Class BackupTests
 		Assert.Equal({"one", "two", "bee"}, {Row(1, "/a.txt")(4), Row(2, "/a.txt")(4), Row(3, "/lib2/c.txt")(4)}.Select(AddressOf Utf8))
 		Assert.Equal("$/" & P & "/lib/b.txt", Row(2, "/lib/c.txt")(3))
 		Assert.StartsWith("$/" & P & "/lib", Row(3, "/lib2")(3))
-		Assert.Equal(9, Vf.Length)
+		Assert.Equal({"Delete", "Edit sea", "Rename ex"}, {Row(5, "/lib")(1), Row(5, "/lib2/c.txt")(1) & " " & Utf8(Row(5, "/lib2/c.txt")(4)), Row(6, "/x.txt")(1) & " " & Utf8(Row(6, "/x.txt")(4))})
+		Assert.True(IsDBNull(Row(6, "/x.txt")(3)))
+		Assert.Equal(12, Vf.Length)
 		Assert.Equal("v1", Rows("select LabelName from DB.tbl_Label")(0)(0))
-		Assert.Equal(6, Rows("select count(*) from DB.ItemIdmas")(0)(0))
+		Assert.Equal(7, Rows("select count(*) from DB.ItemIdmas")(0)(0))
 	End Sub
 
 	<Fact>
@@ -34,13 +51,14 @@ Public Class BackupTests
 			Assert.Equal({"1", "2"}, Joined("select Rev from DB." & Table & " order by Rev"))
 		Next
 		Assert.Equal("alice", Rows("select [Assigned To] from DB.Bug where Rev = 2")(0)(0))
-		Dim Files = Rows("select * from DB.WorkItemFiles order by FldID")
-		Assert.Equal({0, 50, 51}, Files.Select(Function(R) CInt(R("FldID"))))
+		Assert.Equal(New Object() {0.1, 0.0}, Rows("select [Remaining Work], [Completed Work] from DB.Task where Rev = 1")(0).ItemArray)
+		Dim Files = Rows("select * from DB.WorkItemFiles order by FldID, ID")
+		Assert.Equal({0, 50, 51, 51}, Files.Select(Function(R) CInt(R("FldID"))))
 		Assert.Equal(Ids(1), Files(0)("LoID"))
 		Assert.Equal("log.txt", Files(1)("OriginalName"))
 		Assert.Equal("log text", Utf8(Files(1)("FileContent")))
-		Assert.Equal("http://example.org/crash", Files(2)("FilePath"))
-		Assert.True(Files.All(Function(R) R("ID") = Ids(0)))
+		Assert.Equal({"http://example.org/crash", "http://example.org/fix"}, {Files(2)("FilePath"), Files(3)("FilePath")})
+		Assert.Equal({Ids(0), Ids(0), Ids(0), Ids(1)}, Files.Select(Function(R) CInt(R("ID"))))
 		Assert.Empty({"alice", Environment.UserName}.Except(Joined("select UserFrom from DB.UserMapping")))
 		Assert.Equal(2, Rows("select count(*) from DB.Workitemmas")(0)(0))
 		OnUI(Sub() Assert.DoesNotContain("Connection", Mymain.RichTextBox1.Text))
@@ -57,6 +75,18 @@ Public Class BackupTests
 			Ws.PendDelete(Path.Combine(Local, "lib", "c.txt"))
 			Ws.PendDelete(Path.Combine(Local, "lib2", "c.txt"))
 			Ws.CheckIn(Ws.GetPendingChanges, Nothing, "move", Nothing, Nothing, Nothing)
+			' lib gets e.txt and f.txt as d.txt is edited; lib is branched to lib3 without them.
+			For Each Name In {"e.txt", "f.txt"}
+				File.WriteAllText(Path.Combine(Local, "lib", Name), Name)
+				Ws.PendAdd(Path.Combine(Local, "lib", Name))
+			Next
+			Ws.PendEdit(Path.Combine(Local, "lib", "d.txt"))
+			File.WriteAllText(Path.Combine(Local, "lib", "d.txt"), "dee")
+			Ws.CheckIn(Ws.GetPendingChanges, Nothing, "more", Nothing, Nothing, Nothing)
+			Ws.PendBranch("$/" & P & "/lib", "$/" & P & "/lib3", VersionSpec.Latest, LockLevel.None, True)
+			Ws.Undo("$/" & P & "/lib3/e.txt")
+			Ws.Undo("$/" & P & "/lib3/f.txt")
+			Ws.CheckIn(Ws.GetPendingChanges, Nothing, "part", Nothing, Nothing, Nothing)
 		End Sub)
 		Job(False, False)
 		Dim Before = Snapshot(P)
@@ -78,6 +108,7 @@ Public Class BackupTests
 		Dim P = NewProject("RsWi")
 		MakeItems(P)
 		Job(False, True)
+		Rows("update DB.WorkItemFiles set Comment = NULL where FldID = 50")
 		MoveDb(P)
 		OnUI(Sub()
 			Mymain.ActiveControl = Mymain.TFSProject
@@ -96,6 +127,39 @@ Public Class BackupTests
 		Dim Files = Rows("select f.FldID, f.FilePath, f.OriginalName, a.FileContent from TfsWorkItemTracking.dbo.WorkItemFiles f left join TfsWorkItemTrackingAttachments.dbo.Attachments a on a.FileGuid = f.FilePath where f.ID = @p0 order by f.FldID", Bug.Id)
 		Assert.Equal({"50 log.txt=log text", "51 http://example.org/crash"}, Files.Select(Function(R) R("FldID") & " " & If(IsDBNull(R("FileContent")), R("FilePath"), R("OriginalName") & "=" & Utf8(R("FileContent")))))
 		Assert.Equal(Task.Id, Rows("select LoID from TfsWorkItemTracking.dbo.LocalRelatedEdges where HiID = @p0", Bug.Id)(0)(0))
+	End Sub
+
+	<Fact>
+	Public Sub Wi_Restore_SkipsLinksOfAnItemNotCreatedAndRestoresTheRest()
+		Dim P = NewProject("RsLk")
+		Dim Ids = MakeItems(P)
+		Dim Store As WorkItemStore = TfsUtil.m_TFS.GetService(GetType(WorkItemStore))
+		Dim Task As WorkItem = Store.Query("select id from workitem where Id = " & Ids(1))(0)
+		Task.Links.Add(New RelatedLink(Ids(0)) With {.Comment = "fixes"})
+		Task.Save()
+		Job(False, True)
+		' The Bug's first revision has lost its title, so the Bug is not created there.
+		Rows("update DB.Bug set Title = NULL where Rev = 1")
+		MoveDb(P)
+		MsgBoxAnswer = "OK"
+		Try
+			Job(True, True)
+		Finally
+			MsgBoxAnswer = "No"
+		End Try
+		Store = TfsUtil.m_TFS.GetService(GetType(WorkItemStore))
+		Dim Restored As WorkItem = Store.Query("select id from workitem where [System.TeamProject] = @project", New Hashtable From {{"project", P}}).Cast(Of WorkItem).Single(Function(W) W.Title = "fix")
+		Assert.Contains("Work Item Can't Link " & Restored.Id & " To Old <" & Ids(0) & ">", Restored.Description)
+	End Sub
+
+	<Fact>
+	Public Sub J10_J11_Analyze_BacksUpTheProjectNowOnTheForm()
+		Dim P = NewProject("Chg1").Replace("Chg1", "Chg2")
+		OnUI(Sub() Mymain.TFSProject.Text = P)
+		Dim Ids = MakeHistory(P), Items = MakeItems(P)
+		Job(False, True)
+		Assert.Equal(Ids, Rows("select ChangeSetId from DB.tbl_ChangeSet order by ChangeSetId").Select(Function(R) CInt(R(0))))
+		Assert.Equal({Items(0), Items(0)}, Rows("select ID from DB.Bug").Select(Function(R) CInt(R(0))))
 	End Sub
 
 	''' <summary>Copies the migration database to the second server and starts anew there.</summary>
@@ -179,6 +243,14 @@ Public Class BackupRulesTests
 		For Each Table In {"Bug", "Task"}
 			Assert.Equal(2, Rows("select * from DB." & Table).Length)
 		Next
+		' A byte array column holds bytes.
+		OnUI(Sub()
+			Dim List As New ListView
+			List.Items.Add(New ListViewItem({"Data", "System.Byte[]"}))
+			Create_NewTB(New SqlClient.SqlConnection(VC_Restore.SqlConStr), dbcreate.MigrationDB, List, "Blob")
+		End Sub)
+		Rows("insert into DB.Blob (Data) values (@p0)", New Byte() {0, 7, 255})
+		Assert.Equal(New Byte() {0, 7, 255}, Rows("select Data from DB.Blob")(0)(0))
 	End Sub
 
 	<Fact>
@@ -240,7 +312,7 @@ Friend Module TestData
 		End Sub)
 	End Sub
 
-	''' <summary>Makes a Bug and a Task, two revisions each; the Bug's second adds a file, a hyperlink, a Task link.</summary>
+	''' <summary>Makes a Bug and a Task, two revisions each; the Bug's second adds a file, a hyperlink, a Task link, the Task's a hyperlink.</summary>
 	Function MakeItems(P As String) As Integer()
 		Dim Store As WorkItemStore = TfsUtil.m_TFS.GetService(GetType(WorkItemStore))
 		Dim Types = Store.Projects(P).WorkItemTypes.Cast(Of WorkItemType).ToList()
@@ -251,6 +323,8 @@ Friend Module TestData
 		Bug.Save()
 		Task.Fields("Title").Value = "fix"
 		Task.Fields("Assigned To").Value = "carol"
+		Task.Fields("Remaining Work").Value = 0.1
+		Task.Fields("Completed Work").Value = 0.0
 		Task.Save()
 		Dim Log = Path.Combine(Path.GetTempPath, "log.txt")
 		File.WriteAllText(Log, "log text")
@@ -260,6 +334,7 @@ Friend Module TestData
 		Bug.Fields("State").Value = "Resolved"
 		Bug.Save()
 		Task.Fields("State").Value = "Closed"
+		Task.Links.Add(New Hyperlink("http://example.org/fix"))
 		Task.Save()
 		File.Delete(Log)
 		Return {Bug.Id, Task.Id}

@@ -12,7 +12,7 @@ Public Class RulesTests
         Assert.Equal("", Types)
         Dim Leading As String = ",Edit"
         Assert.Equal("", Get_NextWord(Leading))
-        Assert.Equal("", Leading)
+        Assert.Equal("Edit", Leading)
     End Sub
 
     <Fact>

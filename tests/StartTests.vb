@@ -69,9 +69,20 @@ Public Class StartTests
                          Assert.Equal("", Dialog.SQLConStr.Text)
                          Assert.Equal(DialogResult.None, Dialog.DialogResult)
                          Dialog.UsernameTextBox.Text = "sa"
+                         ' A server name the connection string cannot hold is reported.
+                         Dialog.DBServer.Text = """" & TfsHost
+                         Click()
+                         Assert.Equal(Seen + 2, Prompts.Count)
+                         Assert.False(SQLconnect.IsServerReady)
+                         Dialog.DBServer.Text = TfsHost
                          Click()
                          Assert.True(SQLconnect.IsServerReady)
                          Assert.Equal("Data Source=" & TfsHost & ";Connection Timeout=300;User Id=sa;Password=;", Dialog.SQLConStr.Text)
+                         ' A password with a semicolon stays one value.
+                         Dialog.PasswordTextBox.Text = "p;w"
+                         Click()
+                         Assert.True(SQLconnect.IsServerReady)
+                         Assert.Equal("p;w", New SqlClient.SqlConnectionStringBuilder(Dialog.SQLConStr.Text).Password)
                      End Using
                  Finally
                      MsgBoxAnswer = "No"

@@ -221,6 +221,8 @@ Namespace Microsoft.SqlServer.Management.Smo
 	Public Class Table
 		Private ReadOnly mDb As Database
 		Public ReadOnly Property Name As String
+		' The stand-in keeps every table in the dbo schema.
+		Public ReadOnly Property Schema As String = "dbo"
 		Public ReadOnly Property Columns As New ColumnCollection
 
 		Public Sub New(ByVal parent As Database, ByVal name As String)
@@ -269,6 +271,8 @@ Namespace Microsoft.SqlServer.Management.Smo
 		Public Shared ReadOnly Property [DateTime] As New DataType("datetime")
 		Public Shared ReadOnly Property TinyInt As New DataType("tinyint")
 		Public Shared ReadOnly Property Real As New DataType("real")
+		Public Shared ReadOnly Property Float As New DataType("float")
+		Public Shared ReadOnly Property Image As New DataType("image")
 
 		Private Sub New(ByVal sqlName As String)
 			Me.SqlName = sqlName

@@ -412,6 +412,21 @@ Namespace Microsoft.TeamFoundation.WorkItemTracking.Client
 				Return If(Fields("System.AttachedFileCount").Value, 0)
 			End Get
 		End Property
+		Public ReadOnly Property HyperLinkCount As Integer
+			Get
+				Return If(Fields("System.HyperLinkCount").Value, 0)
+			End Get
+		End Property
+		Public ReadOnly Property ExternalLinkCount As Integer
+			Get
+				Return If(Fields("System.ExternalLinkCount").Value, 0)
+			End Get
+		End Property
+		Public ReadOnly Property RelatedLinkCount As Integer
+			Get
+				Return If(Fields("System.RelatedLinkCount").Value, 0)
+			End Get
+		End Property
 
 		Public ReadOnly Property Revisions As RevisionCollection
 			Get
