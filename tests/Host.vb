@@ -114,9 +114,9 @@ Public Module Host
     End Sub
 
     ''' <summary>
-    ''' Emulates a new start of the program for the job classes, which take the team project,
-    ''' TFS and connection string once, on first use, and keep each run's changeset map: the
-    ''' connections are made again through the dialogs to TfsHost, and the classes take them.
+    ''' Emulates a new start of the program: the connections are made again through the dialogs
+    ''' to TfsHost. The job classes take project and TFS when a job starts; their connection
+    ''' string, which VC_Restore's analysis and the tests' queries read first, is set here.
     ''' </summary>
     Public Sub NewRun(ByVal Project As String, Optional ByVal Server As String = Nothing)
         Licensed()
@@ -127,13 +127,7 @@ Public Module Host
                  SQLconnect.ShowDialog()
                  Mymain.TFSProject.Text = Project
                  dbcreate.MigrationDB = dbcreate.DBpreFix & Project
-                 VC_Restore.mProject = Project : VC_Backup.mProject = Project : Wi_Backup.mProject = Project : Wi_Restore.mProject = Project
-                 VC_Restore.Tfs = TfsUtil.m_TFS : VC_Backup.Tfs = TfsUtil.m_TFS : Wi_Backup.Tfs = TfsUtil.m_TFS : Wi_Restore.Tfs = TfsUtil.m_TFS
-                 Dim ConStr As String = SQLconnect.SQLConStr.Text
-                 VC_Restore.SqlConStr = ConStr : VC_Backup.SqlConStr = ConStr : Wi_Backup.SqlConStr = ConStr : Wi_Restore.SqlConStr = ConStr
-                 For Each Map As String In {"NewCSno", "NewItemId"}
-                     CType(GetType(VC_Restore).GetField(Map, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Dictionary(Of Int32, Int32)).Clear()
-                 Next
+                 VC_Restore.SqlConStr = SQLconnect.SQLConStr.Text
              End Sub)
     End Sub
 
