@@ -55,7 +55,7 @@ Public NotInheritable Class Autoencoding
 
 	Private Shared Function CompareBytes(ByVal expected() As Byte, ByVal toCompare() As Byte, ByVal bytesRead As Integer) As Boolean
 		If bytesRead < expected.Length Then Return False
-		For N As Integer = 0 To CInt(expected.Length) - 1
+		For N As Integer = 0 To expected.Length - 1
 			If expected(N) <> toCompare(N) Then Return False
 		Next
 		Return True

@@ -18,7 +18,7 @@ Module BasicModule
 
 	Public Sub Add_Errors1(ByVal Mstr As String, ByVal mColor As Drawing.Color)
 		Try
-			Mstr = Mstr & Chr(13) & Chr(10)
+			Mstr = Mstr & vbCrLf
 			Mymain.RichTextBox1.SelectionColor = mColor
 			Mymain.RichTextBox1.SelectedText = Mstr
 			If Mymain.RichTextBox1.Visible = False Then
@@ -31,7 +31,7 @@ Module BasicModule
 	End Sub
 	Public Sub Add_Errors2(ByVal Mstr As String, ByVal mColor As Drawing.Color)
 		Try
-			Mstr = Mstr & Chr(13) & Chr(10)
+			Mstr = Mstr & vbCrLf
 			Mymain.RichTextBox2.SelectionColor = mColor
 			Mymain.RichTextBox2.SelectedText = Mstr
 			If Mymain.RichTextBox2.Visible = False Then
@@ -59,7 +59,7 @@ Module BasicModule
 		' Resursivity
 		i = 0
 		Do While i < fiArray.Length
-			dir = CType(fiArray(i), IO.DirectoryInfo)
+			dir = fiArray(i)
 			Call RecursiveDirectoryDelete(dir)
 
 			i = (i + 1)
@@ -69,7 +69,7 @@ Module BasicModule
 		Dim fArray As IO.FileInfo() = di.GetFiles()
 		i = 0
 		Do While i < fArray.Length
-			file = CType(fArray(i), IO.FileInfo)
+			file = fArray(i)
 			file.Attributes = IO.FileAttributes.Normal
 			file.Delete()
 
@@ -102,7 +102,7 @@ Module BasicModule
 		' Resursivity
 		i = 0
 		Do While i < fiArray.Length
-			dir = CType(fiArray(i), IO.DirectoryInfo)
+			dir = fiArray(i)
 			newdir = IO.Directory.CreateDirectory(System.IO.Path.Combine(destinationdi.FullName, dir.Name))
 			Call RecursiveDirectoryCopy(dir, newdir)
 
@@ -113,7 +113,7 @@ Module BasicModule
 		Dim fArray As IO.FileInfo() = sourcedi.GetFiles()
 		i = 0
 		Do While i < fArray.Length
-			file = CType(fArray(i), IO.FileInfo)
+			file = fArray(i)
 			newfile = file.CopyTo(System.IO.Path.Combine(destinationdi.FullName, file.Name), True)
 			newfile.Attributes = IO.FileAttributes.Normal
 			i = (i + 1)

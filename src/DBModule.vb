@@ -245,7 +245,7 @@ Module DBModule
             server.ConnectionContext.Disconnect()
         End Try
     End Sub
-    Sub DB_Reatore(ByVal SQLconstr As String, ByVal DBName As String, ByVal RestorePath As String)
+    Sub DB_Restore(ByVal SQLconstr As String, ByVal DBName As String, ByVal RestorePath As String)
         Dim CN As SqlConnection = Nothing
         Dim server As New Microsoft.SqlServer.Management.Smo.Server
         Dim DBrestore As New Microsoft.SqlServer.Management.Smo.Restore
@@ -270,13 +270,11 @@ Module DBModule
     ''' Replaces only DBNull. Nothing and all other values pass through unchanged.
     ''' </summary>
     Public Function NVL(ByVal DC As Object, ByVal DefaultValue As Object) As Object
-        Dim mDC As Object = Nothing
         If IsDBNull(DC) Then
-            mDC = DefaultValue
+            Return DefaultValue
         Else
-            mDC = DC
+            Return DC
         End If
-        Return mDC
     End Function
 
     ''' <summary>
