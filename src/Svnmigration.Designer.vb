@@ -20,13 +20,13 @@ Partial Class Svnmigration
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.btnOpenInIE = New System.Windows.Forms.Button
-        Me.VssTabControl = New System.Windows.Forms.TabControl
+        Me.ToolTabControl = New System.Windows.Forms.TabControl
         Me.pgOutput = New System.Windows.Forms.TabPage
-        Me.VssOutput = New System.Windows.Forms.RichTextBox
+        Me.ToolOutput = New System.Windows.Forms.RichTextBox
         Me.pgReport = New System.Windows.Forms.TabPage
         Me.WebReport = New System.Windows.Forms.WebBrowser
         Me.btnStop = New System.Windows.Forms.Button
-        Me.VssTabControl.SuspendLayout()
+        Me.ToolTabControl.SuspendLayout()
         Me.pgOutput.SuspendLayout()
         Me.pgReport.SuspendLayout()
         Me.SuspendLayout()
@@ -42,23 +42,23 @@ Partial Class Svnmigration
         Me.btnOpenInIE.UseVisualStyleBackColor = True
         Me.btnOpenInIE.Visible = False
         '
-        'VssTabControl
+        'ToolTabControl
         '
-        Me.VssTabControl.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.ToolTabControl.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
                     Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.VssTabControl.Controls.Add(Me.pgOutput)
-        Me.VssTabControl.Controls.Add(Me.pgReport)
-        Me.VssTabControl.Location = New System.Drawing.Point(28, 27)
-        Me.VssTabControl.Name = "VssTabControl"
-        Me.VssTabControl.SelectedIndex = 0
-        Me.VssTabControl.Size = New System.Drawing.Size(427, 382)
-        Me.VssTabControl.SizeMode = System.Windows.Forms.TabSizeMode.Fixed
-        Me.VssTabControl.TabIndex = 10
+        Me.ToolTabControl.Controls.Add(Me.pgOutput)
+        Me.ToolTabControl.Controls.Add(Me.pgReport)
+        Me.ToolTabControl.Location = New System.Drawing.Point(28, 27)
+        Me.ToolTabControl.Name = "ToolTabControl"
+        Me.ToolTabControl.SelectedIndex = 0
+        Me.ToolTabControl.Size = New System.Drawing.Size(427, 382)
+        Me.ToolTabControl.SizeMode = System.Windows.Forms.TabSizeMode.Fixed
+        Me.ToolTabControl.TabIndex = 10
         '
         'pgOutput
         '
-        Me.pgOutput.Controls.Add(Me.VssOutput)
+        Me.pgOutput.Controls.Add(Me.ToolOutput)
         Me.pgOutput.Location = New System.Drawing.Point(4, 22)
         Me.pgOutput.Name = "pgOutput"
         Me.pgOutput.Padding = New System.Windows.Forms.Padding(3)
@@ -67,15 +67,15 @@ Partial Class Svnmigration
         Me.pgOutput.Text = "Output"
         Me.pgOutput.UseVisualStyleBackColor = True
         '
-        'VssOutput
+        'ToolOutput
         '
-        Me.VssOutput.BorderStyle = System.Windows.Forms.BorderStyle.None
-        Me.VssOutput.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.VssOutput.Location = New System.Drawing.Point(3, 3)
-        Me.VssOutput.Name = "VssOutput"
-        Me.VssOutput.Size = New System.Drawing.Size(413, 350)
-        Me.VssOutput.TabIndex = 0
-        Me.VssOutput.Text = ""
+        Me.ToolOutput.BorderStyle = System.Windows.Forms.BorderStyle.None
+        Me.ToolOutput.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.ToolOutput.Location = New System.Drawing.Point(3, 3)
+        Me.ToolOutput.Name = "ToolOutput"
+        Me.ToolOutput.Size = New System.Drawing.Size(413, 350)
+        Me.ToolOutput.TabIndex = 0
+        Me.ToolOutput.Text = ""
         '
         'pgReport
         '
@@ -115,20 +115,20 @@ Partial Class Svnmigration
         Me.ClientSize = New System.Drawing.Size(482, 468)
         Me.ControlBox = False
         Me.Controls.Add(Me.btnOpenInIE)
-        Me.Controls.Add(Me.VssTabControl)
+        Me.Controls.Add(Me.ToolTabControl)
         Me.Controls.Add(Me.btnStop)
         Me.Name = "Svnmigration"
         Me.Text = "Svnmigration"
-        Me.VssTabControl.ResumeLayout(False)
+        Me.ToolTabControl.ResumeLayout(False)
         Me.pgOutput.ResumeLayout(False)
         Me.pgReport.ResumeLayout(False)
         Me.ResumeLayout(False)
 
     End Sub
     Private WithEvents btnOpenInIE As System.Windows.Forms.Button
-    Private WithEvents VssTabControl As System.Windows.Forms.TabControl
+    Private WithEvents ToolTabControl As System.Windows.Forms.TabControl
     Private WithEvents pgOutput As System.Windows.Forms.TabPage
-    Private WithEvents VssOutput As System.Windows.Forms.RichTextBox
+    Private WithEvents ToolOutput As System.Windows.Forms.RichTextBox
     Private WithEvents pgReport As System.Windows.Forms.TabPage
     Private WithEvents WebReport As System.Windows.Forms.WebBrowser
     Friend WithEvents btnStop As System.Windows.Forms.Button

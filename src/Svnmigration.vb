@@ -108,23 +108,23 @@ Public Class Svnmigration
 
         If CType(Iserror, Boolean) Then
             ' Set before AppendText so the new text takes this color.
-            VssOutput.SelectionColor = Color.Red
+            ToolOutput.SelectionColor = Color.Red
             ' Shared, so the mark outlives this window; nothing here resets it.
             MyReport = "X"
             Add_Errors1(d.Data, ErrorColor)
         Else
-            VssOutput.SelectionColor = SystemColors.ControlText
+            ToolOutput.SelectionColor = SystemColors.ControlText
         End If
-        VssOutput.AppendText(d.Data + vbCrLf)
-        VssOutput.ScrollToCaret()
+        ToolOutput.AppendText(d.Data + vbCrLf)
+        ToolOutput.ScrollToCaret()
     End Sub
-    Private Sub Vssconverter_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub Svnmigration_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Check_process()
-        VssOutput.Clear()
+        ToolOutput.Clear()
     End Sub
 
-    Private Sub Vssconverter_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        VssOutput.Clear()
+    Private Sub Svnmigration_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ToolOutput.Clear()
         btnStop.Text = "Terminate"
         RunExe()
 

@@ -195,7 +195,7 @@ Public Class SvnTests
 		Prepare("SvnJ14", Path:=Path.Combine(Work, "missing"))
 		Dim Shown = "", Pressed = ""
 		OnUI(Sub()
-			Dim Box As RichTextBox = Svnmigration.Controls.Find("VssOutput", True)(0)
+			Dim Box As RichTextBox = Svnmigration.Controls.Find("ToolOutput", True)(0)
 			Dim Keep As EventHandler = Sub() If Box.TextLength > 0 Then Shown = Box.Rtf
 			Dim Press As EventHandler = Sub() Pressed = Svnmigration.btnStop.Text
 			AddHandler Box.TextChanged, Keep
