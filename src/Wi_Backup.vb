@@ -166,7 +166,7 @@ Public Class Wi_Backup
         Dim DC As DataColumn
         Dim MyrowNew, dr As DataRow
         Dim M_DA As SqlDataAdapter
-        Dim tbname As String
+        Dim colName As String
         Dim rowa As DataRow
         Try
             SQLstr = (" select * from TfsWorkItemTracking.dbo.WorkItemFiles where FLDID in (50,51,58) and id = " & mWid)
@@ -179,8 +179,8 @@ Public Class Wi_Backup
             For Each dr In MyNewDS.Tables(0).Rows
                 MyrowNew = MyDS.Tables(0).NewRow
                 For Each DC In MyrowNew.Table.Columns
-                    tbname = DC.ToString.ToUpper
-                    Select Case tbname
+                    colName = DC.ToString.ToUpper
+                    Select Case colName
                         Case "LTYPE"
                             MyrowNew(DC.ToString) = 0
 
@@ -238,8 +238,8 @@ Public Class Wi_Backup
             For Each dr In MyNewDS.Tables(0).Rows
                 MyrowNew = MyDS.Tables(0).NewRow
                 For Each DC In MyrowNew.Table.Columns
-                    tbname = UCase(DC.ToString)
-                    Select Case tbname
+                    colName = UCase(DC.ToString)
+                    Select Case colName
                         Case "LTYPE"
                             MyrowNew(DC.ToString) = 0
                         ' FLDID 0 marks link rows apart from the file rows added above, which keep

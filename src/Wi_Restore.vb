@@ -55,23 +55,18 @@ Public Class Wi_Restore
        (ByRef lpSystemTime As SYSTEMTIME)
 
     Public Shared Sub Start()
-        Dim linktype As LinkTypes
         Dim ds As DataSet
         Dim dc As DataColumn
 
         Dim Revdate As Date
         Dim strExport As String = Nothing
-        Dim BlankReason As Boolean = False
+        Dim NotFirstRow As Boolean = False
         Tfs = TfsUtil.m_TFS
         mProject = Mymain.TFSProject.Text
         SqlConStr = SQLconnect.SQLConStr.Text
         Try
             M_wiStore = Tfs.GetService(GetType(WorkItemStore))
             Dim wItypes As WorkItemTypeCollection = M_wiStore.Projects(mProject).WorkItemTypes
-            linktype.External = 0
-            linktype.Attachment = 0
-            linktype.Hyper = 0
-            linktype.Related = 0
             ds = New DataSet
             CN = New SqlConnection(SqlConStr & ";Initial Catalog=" & MigrationDB & ";")
             CN.Open()
@@ -80,27 +75,27 @@ Public Class Wi_Restore
             Pbar1.Value = 0
             Pbar1.Visible = True
 
-            For Each ITem1 As WorkItemType In wItypes
+            For Each wiType As WorkItemType In wItypes
                 Pbar1.Value += 1
-                CBar.Text = ITem1.Name
+                CBar.Text = wiType.Name
                 Application.DoEvents()
 
                 ' The table name is the work item type name with spaces replaced by underscores,
                 ' e.g. "Product Backlog Item" -> Product_Backlog_Item.
-                SQLstr = "select * from " & ITem1.Name.Replace(" ", "_") & " order by id,rev"
+                SQLstr = "select * from " & wiType.Name.Replace(" ", "_") & " order by id,rev"
                 ds = Get_DataSet(SQLstr, CN)
-                BlankReason = False
-                Dim WorkItem1 As New WorkItem(ITem1)
+                NotFirstRow = False
+                Dim WorkItem1 As New WorkItem(wiType)
 
                 For Each rowItem As DataRow In ds.Tables(0).Rows
                     ' Rows arrive ordered by id then rev, so revisions of one item follow each
                     ' other and reuse the same WorkItem; each save adds one revision. A fresh
                     ' WorkItem starts only at a Rev 1 row that is not the first row of this type.
                     ' An id with no Rev 1 row is added onto the previous item.
-                    If rowItem.Item("Rev") = 1 And BlankReason = True Then
-                        WorkItem1 = New WorkItem(ITem1)
+                    If rowItem.Item("Rev") = 1 And NotFirstRow = True Then
+                        WorkItem1 = New WorkItem(wiType)
                     End If
-                    BlankReason = True
+                    NotFirstRow = True
                     WorkItem1.Open()
                     For Each dc In rowItem.Table.Columns
 
@@ -109,7 +104,7 @@ Public Class Wi_Restore
                         If dc.ToString.ToUpper <> "NEWWID" Then
 
                             Dim wif As Field = WorkItem1.Fields(dc.ToString)
-                            CBar.Text = ITem1.Name & "<" & dc.ToString & ">"
+                            CBar.Text = wiType.Name & "<" & dc.ToString & ">"
                             Application.DoEvents()
                             Select Case wif.ReferenceName
                                 Case CoreFieldReferenceNames.History, CoreFieldReferenceNames.WorkItemType, CoreFieldReferenceNames.TeamProject
@@ -126,11 +121,11 @@ Public Class Wi_Restore
 
                                 Case CoreFieldReferenceNames.AssignedTo, CoreFieldReferenceNames.ChangedBy, "Microsoft.VSTS.Common.ActivatedBy", _
                                      "Microsoft.VSTS.Common.ClosedBy", "Microsoft.VSTS.Common.ResolvedBy"
-                                    Dim bugFound As Boolean = False
+                                    Dim userFound As Boolean = False
                                     strExport = Nothing
                                     If IsDBNull(rowItem(wif.Name)) = False Then
-                                        bugFound = UserNameMap.ContainsKey(rowItem(wif.Name))
-                                        If bugFound = True Then
+                                        userFound = UserNameMap.ContainsKey(rowItem(wif.Name))
+                                        If userFound = True Then
                                             strExport = UserNameMap.Item(rowItem(wif.Name))
                                         End If
                                     End If
@@ -163,7 +158,7 @@ Public Class Wi_Restore
                     ' A revision with any invalid field is not saved. Its values stay on the
                     ' WorkItem and carry into the next row.
                     If WiTValid(WorkItem1) Then
-                        CBar.Text = ITem1.Name & "< Creating Workitem " & rowItem("id") & " >"
+                        CBar.Text = wiType.Name & "< Creating Workitem " & rowItem("id") & " >"
                         Application.DoEvents()
                         ' Links and attachments for this id and rev are added before saving, so
                         ' they land in the same revision.
@@ -171,7 +166,7 @@ Public Class Wi_Restore
                         Save_WItem(Revdate, WorkItem1)
                         ' An item whose save failed has no id yet, and no newId is recorded for it.
                         If rowItem("Rev") = 1 And WorkItem1.Id <> 0 Then
-                            CBar.Text = ITem1.Name & "< SuccesFully Created Workitem " & rowItem("id") & " To " & WorkItem1.Id & " >"
+                            CBar.Text = wiType.Name & "< SuccesFully Created Workitem " & rowItem("id") & " To " & WorkItem1.Id & " >"
                             ' The new server id is recorded on the first save so later revisions,
                             ' and Related_WorkItemLink, can find the item under its new id.
                             SQLstr = "Update workitemmas set newId = " & WorkItem1.Id & " where Id = " & rowItem("id")
@@ -179,7 +174,7 @@ Public Class Wi_Restore
                             SQLstr = "Update workitemfiles set newId = " & WorkItem1.Id & " where Id = " & rowItem("id")
                             Qryexe(SQLstr, CN)
                         Else
-                            CBar.Text = ITem1.Name & "< History &" & rowItem("Rev") & " Workitem " & rowItem("id") & " To " & WorkItem1.Id & " >"
+                            CBar.Text = wiType.Name & "< History &" & rowItem("Rev") & " Workitem " & rowItem("id") & " To " & WorkItem1.Id & " >"
                         End If
                         Application.DoEvents()
                     End If
@@ -220,13 +215,13 @@ Public Class Wi_Restore
     Private Shared Sub Save_WItem(ByVal RevDateTime As Date, ByVal wi As WorkItem)
         Dim systimeDone As Boolean
         Try
-            revSysTime.wDay = Convert.ToUInt16(RevDateTime.Day)
-            revSysTime.wHour = Convert.ToUInt16(RevDateTime.Hour)
-            revSysTime.wMilliseconds = Convert.ToUInt16(RevDateTime.Millisecond)
-            revSysTime.wMinute = Convert.ToUInt16(RevDateTime.Minute)
-            revSysTime.wMonth = Convert.ToUInt16(RevDateTime.Month)
-            revSysTime.wSecond = Convert.ToUInt16(RevDateTime.Second)
-            revSysTime.wYear = Convert.ToUInt16(RevDateTime.Year)
+            revSysTime.wDay = RevDateTime.Day
+            revSysTime.wHour = RevDateTime.Hour
+            revSysTime.wMilliseconds = RevDateTime.Millisecond
+            revSysTime.wMinute = RevDateTime.Minute
+            revSysTime.wMonth = RevDateTime.Month
+            revSysTime.wSecond = RevDateTime.Second
+            revSysTime.wYear = RevDateTime.Year
             If Mymain.Originaldate.Checked = True Then
                 GetSystemTime(currentSysTime)
                 ' Set before the clock is changed so the Finally block restores it even if the set
@@ -259,10 +254,6 @@ Public Class Wi_Restore
 
         Dim myDataSet As New DataSet
         Dim tDataset As New DataSet
-        Dim myDataSet1 As DataSet
-        Dim StrError As String
-        myDataSet1 = New DataSet
-        StrError = ""
         Try
 
             ' FldId 0 rows are item-to-item links, replayed in the order they were added.
@@ -290,10 +281,9 @@ Public Class Wi_Restore
                 ' When the linked item has no row in workitemmas, or was not created, the link is
                 ' written into the description as text instead.
                 If tDataset.Tables(0).Rows.Count > 0 AndAlso NVL(tDataset.Tables(0).Rows(0).Item("Newid"), 0) <> 0 Then ' For Purge
-                    Dim li_new As LinkCollection = twi.Links
                     Dim li As New RelatedLink(CInt(tDataset.Tables(0).Rows(0).Item("Newid")))
                     li.Comment = myRow.Item("comment") & "<" & myRow.Item("ADDEDDATE") & ">"
-                    li_new.Add(li)
+                    twi.Links.Add(li)
                     CBar.Text = "Related Workitem Link "
                 Else
                     twi.Description = twi.Description & vbCr & "Work Item Can't Link " & myRow.Item("Newid").ToString & " To Old <" & myRow.Item("Loid").ToString & "> " & myRow.Item("comment") & "<" & myRow.Item("ADDEDDATE") & ">"
@@ -312,10 +302,7 @@ Public Class Wi_Restore
     Private Shared Sub Links_Attachments(ByVal wi As WorkItem, ByVal RS1 As DataRow)
 
         Dim myDataSet As New DataSet
-        Dim tDataset As New DataSet
-        Dim myDataSet1 As DataSet
         Dim StrError As String
-        myDataSet1 = New DataSet
         StrError = ""
         Try
             SQLstr = "select * from workitemfiles where Rev = " & RS1("Rev") & " and id = " & RS1("id")
@@ -330,10 +317,9 @@ Public Class Wi_Restore
                             '\\It's Attachment
                             WorkItem_Attachment(myRow, wi)
                         Case "51"
-                            Dim li_new As LinkCollection = wi.Links
                             Dim li As New Hyperlink(myRow.Item("FilePath").ToString)
                             li.Comment = myRow.Item("comment").ToString
-                            li_new.Add(li)
+                            wi.Links.Add(li)
                             CBar.Text = "HyperLick Workitem Link "
                         Case "58"
                             StrError = StrError & vbCr & " Version Control Links " & myRow.Item("Filepath").ToString & " <" & myRow.Item("Comment").ToString & "> <" & myRow.Item("Addeddate").ToString & ">"
@@ -349,7 +335,7 @@ Public Class Wi_Restore
 
             Next
             If StrError <> "" Then
-                wi.Fields(CoreFieldReferenceNames.Description.ToString).Value = wi.Description & vbCr & "Fabrikam : Not Migrated items" & StrError
+                wi.Fields(CoreFieldReferenceNames.Description).Value = wi.Description & vbCr & "Fabrikam : Not Migrated items" & StrError
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -367,8 +353,7 @@ Public Class Wi_Restore
                 ' The attachment is built from a file path equal to OriginalName, so that file
                 ' must exist before this line. The call above receives the content and that name.
                 Dim att As Attachment = New Attachment(RS.Item("OriginalName").ToString, RS.Item("comment").ToString)
-                Dim attcol As AttachmentCollection = wi.Attachments
-                attcol.Add(att)
+                wi.Attachments.Add(att)
             Catch EX As Exception
                 MsgBox(EX.Message)
             End Try
