@@ -40,7 +40,7 @@ Public Class VC_Backup
 
         Dim versionMappings As New Dictionary(Of Integer, VersionMap)()
         Dim workspace As Workspace = Nothing
-        Dim workspaceName As String = ""
+        Dim localFolder As String = ""
         Dim branchDataset As DataSet = Nothing
         Dim CSdataset As DataSet
         Dim dataAdapter As SqlDataAdapter = Nothing
@@ -55,11 +55,11 @@ Public Class VC_Backup
             ' A second run on the same day builds the same workspace name.
             Dim wsName As String = mProject & DateTime.Now.ToShortDateString.Replace("/", "_")
             ' Create a temp folder for the files.
-            workspaceName = Path.Combine(Path.GetTempPath(), mProject)
+            localFolder = Path.Combine(Path.GetTempPath(), mProject)
             workspace = vcs.CreateWorkspace(wsName, vcs.AuthenticatedUser)
 
             ' Create a WorkingFolder to map Source Control in TFS to the new temp folder.
-            Dim wf As New WorkingFolder("$/" & mProject, workspaceName)
+            Dim wf As New WorkingFolder("$/" & mProject, localFolder)
             workspace.CreateMapping(wf)
             CBar.Text = "Start of Phase II"
             Application.DoEvents()
@@ -214,8 +214,8 @@ Public Class VC_Backup
             If Not workspace Is Nothing Then
                 workspace.Delete()
             End If
-            If Not workspaceName = "" Then
-                RecursiveDirectoryDelete(workspaceName)
+            If Not localFolder = "" Then
+                RecursiveDirectoryDelete(localFolder)
             End If
             Cursor.Current = Cursors.Default
 

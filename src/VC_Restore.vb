@@ -302,26 +302,26 @@ Partial Public Class VC_Restore
     ''' shift. The SVN credentials are appended only when not trusted and a user is given.
     ''' </summary>
     Private Shared Function Get_SvnCheckoutFileArgs(ByVal Wf As String, ByVal mSvnRevision As Integer, ByVal TFSRevision As Integer, Optional ByVal ServerItem As String = "") As String
-        Dim FormerTfsConnection As String = """" & Mymain.DBPath.Text & """ """ & SQLconnect.DBServer.Text & """ """
-        Dim prompt As String
+        Dim DBArgs As String = """" & Mymain.DBPath.Text & """ """ & SQLconnect.DBServer.Text & """ """
+        Dim Args As String
         If SQLconnect.UsernameTextBox.Text <> "" Then
-            prompt = FormerTfsConnection & SQLconnect.UsernameTextBox.Text & """ """ & SQLconnect.PasswordTextBox.Text & """ """ & dbcreate.MigrationDB & """ """ & Mymain.SvnProject.Text
+            Args = DBArgs & SQLconnect.UsernameTextBox.Text & """ """ & SQLconnect.PasswordTextBox.Text & """ """ & dbcreate.MigrationDB & """ """ & Mymain.SvnProject.Text
         Else
-            prompt = FormerTfsConnection & "-"" ""-"" """ & dbcreate.MigrationDB & """ """ & Mymain.SvnProject.Text
+            Args = DBArgs & "-"" ""-"" """ & dbcreate.MigrationDB & """ """ & Mymain.SvnProject.Text
 
         End If
-        prompt = prompt & """ """ & mSvnRevision & """ """ & TFSRevision & """ """ & Wf & """ """ & Mymain.TagPath.Text & """ """
+        Args = Args & """ """ & mSvnRevision & """ """ & TFSRevision & """ """ & Wf & """ """ & Mymain.TagPath.Text & """ """
         If ServerItem <> "" Then
-            prompt = prompt & ServerItem
+            Args = Args & ServerItem
         Else
-            prompt = prompt & "-"
+            Args = Args & "-"
         End If
 
         If Not Mymain.SvnTrusted.Checked And Not Mymain.Svnuser.Text.Trim = "" Then
-            prompt = prompt & """ """ & Mymain.Svnuser.Text & """ """ & Mymain.Svnpassword.Text
+            Args = Args & """ """ & Mymain.Svnuser.Text & """ """ & Mymain.Svnpassword.Text
         End If
-        prompt = prompt & """"
-        Return prompt
+        Args = Args & """"
+        Return Args
     End Function
 
     Public Shared Sub Start()
@@ -383,9 +383,7 @@ Partial Public Class VC_Restore
             Dim i As Integer = 0
             While i < WorkspaceArray.Length
 
-                Dim MWS As Microsoft.TeamFoundation.VersionControl.Client.Workspace
-                MWS = WorkspaceArray(i)
-                MWS.Delete()
+                WorkspaceArray(i).Delete()
                 i = i + 1
             End While
 
@@ -483,7 +481,6 @@ Partial Public Class VC_Restore
 
                 BranchName = ""
                 mOldTagitem = ""
-                Dim Loop1 As Integer = 0
                 Dim MWpath As String = ""
 
                 For Each vsRS As DataRow In csvRS.Tables(0).Rows
@@ -618,7 +615,6 @@ Partial Public Class VC_Restore
 
                     ' Type may list several change words separated by commas. Each one is pended
                     ' in turn, and the loop ends only once Get_NextWord has used up mStr.
-                    Loop1 = 0
                     While True
                         WorkNo = -1
                         Dim ReturnedWord = ""
@@ -688,7 +684,6 @@ Partial Public Class VC_Restore
 
                             End Select
 NextVersion:
-                            Loop1 += 1
                             ' A Pend call returning 0 means nothing was pended and is logged. -1
                             ' marks a word that was handled or not attempted.
                             If WorkNo = 0 Then
@@ -856,7 +851,7 @@ Nochangeset:
         End Try
     End Function
 #End Region
-#Region "Workding Functionality"
+#Region "Working Functionality"
     Private Shared Sub Check_SVNDelete(ByVal RS As DataRow)
         Dim SvnPath As String = ""
         Try
@@ -1011,7 +1006,6 @@ Nochangeset:
     End Sub
     Private Shared Function ItemfoundinRenames(ByVal mSourceItem As String) As Boolean
         Dim MDataSet As New DataSet
-        Dim MChangeSetId As Integer = 0
         Dim ItemFound As Boolean = False
         Dim MBranchFrom As String
         Dim mRS As DataRow
@@ -1213,7 +1207,6 @@ Nochangeset:
 
     End Function
     Private Shared Sub Get_ProjectChangeset()
-        Dim MDataset As DataSet
         Dim CsDataset As New DataSet
 
         Try
@@ -1230,8 +1223,6 @@ Nochangeset:
                     End If
                 End If
             End If
-            MDataset = New DataSet
-            CsDataset = New DataSet
         Catch ex As Exception
             BasicModule.Add_Errors2("Project Changeset " & ex.Message, BasicModule.WarningColor)
         End Try
@@ -1263,27 +1254,27 @@ Nochangeset:
         Dim ReturnValue As Object = Nothing
         Try
             If Not IsDBNull(ChangeSetID) Then
-                Dim itemidd As Integer = CType(ChangeSetID, Int32)
+                Dim csId As Integer = CType(ChangeSetID, Int32)
                 ' With Latest, a missing or zero mapping walks back to the nearest earlier
                 ' revision that produced a changeset. Example: with 10→55 and 11→0, asking for 12
                 ' tries 12, then 11 (0), then 10, and returns 55. Without Latest, a missing id is
                 ' logged and Nothing is returned.
                 While True
-                    If NewCSno.ContainsKey(itemidd) Then
-                        ReturnValue = NewCSno(itemidd)
-                        If ReturnValue = 0 And Latest = True And itemidd > 0 Then
-                            itemidd = itemidd - 1
+                    If NewCSno.ContainsKey(csId) Then
+                        ReturnValue = NewCSno(csId)
+                        If ReturnValue = 0 And Latest = True And csId > 0 Then
+                            csId = csId - 1
                             Continue While
                         End If
                         Return ReturnValue
                     End If
-                    If Latest = True And itemidd > 0 Then
-                        itemidd = itemidd - 1
+                    If Latest = True And csId > 0 Then
+                        csId = csId - 1
                     Else
                         Exit While
                     End If
                 End While
-                BasicModule.Add_Errors2("New ChangesetId not Found " & itemidd & " " & MFromTable, BasicModule.ErrorColor)
+                BasicModule.Add_Errors2("New ChangesetId not Found " & csId & " " & MFromTable, BasicModule.ErrorColor)
                 ReturnValue = Nothing
             End If
         Catch ex As Exception
@@ -1370,7 +1361,7 @@ Nochangeset:
         Dim mvr As DataRow = Nothing
         Dim mvrW As DataRow
         Dim mItem As Item
-        Dim TmpBranchTable As SqlClient.SqlDataAdapter = Nothing
+        Dim TempFileDA As SqlClient.SqlDataAdapter = Nothing
         Dim OldServerItem As String
         TagDataset = New DataSet
         Try
@@ -1393,7 +1384,7 @@ Nochangeset:
                     Qryexe(SQLstr, CN)
                     PushNo = 1
                 End If
-                TmpBranchTable = Nothing
+                TempFileDA = Nothing
                 TagDataset = New DataSet
                 If mvr("FileType") = "1" Then
                     mRecursion = RecursionType.Full
@@ -1405,11 +1396,11 @@ Nochangeset:
                 While i < myItems.Length
                     mItem = myItems(i)
                     Try
-                        If IsNothing(TmpBranchTable) Then
+                        If IsNothing(TempFileDA) Then
                             SQLstr = "select * from " & dbcreate.MigrationDB & ".dbo.TempFile"
 
-                            TmpBranchTable = MyUsqlAdapter(SQLstr, CN)
-                            TmpBranchTable.Fill(TagDataset)
+                            TempFileDA = MyUsqlAdapter(SQLstr, CN)
+                            TempFileDA.Fill(TagDataset)
                         End If
                         OldServerItem = mItem.ServerItem.Replace("$/" & mProject, Mymain.Loldproject.Text)
                         mvrW = TagDataset.Tables(0).NewRow()
@@ -1440,10 +1431,10 @@ Nochangeset:
                 End While
                 ' A missing adapter means GetItems returned no items for this source at that
                 ' version.
-                If IsNothing(TmpBranchTable) Then
+                If IsNothing(TempFileDA) Then
                     BasicModule.Add_Errors2("TagItems " & BranchServerItem & " Version from " & mvr("BranchedFromVersion"), BasicModule.ErrorColor)
                 Else
-                    TmpBranchTable.Update(TagDataset)
+                    TempFileDA.Update(TagDataset)
                 End If
 
             Next
@@ -1573,7 +1564,7 @@ Nochangeset:
             Dim myLabel As New VersionControlLabel(Nothing, LabelName, Get_User(csRS), "", CSComment.Comment)
             ' Merge adds these items to an existing label of the same name rather than replacing
             ' it.
-            Dim createdLabel As LabelResult() = WS.VersionControlServer.CreateLabel(myLabel, LabelItems, LabelChildOption.Merge)
+            WS.VersionControlServer.CreateLabel(myLabel, LabelItems, LabelChildOption.Merge)
 
         Catch ex As Exception
             BasicModule.Add_Errors2("Create_Label " & vsRS("serveritem") & ex.Message, BasicModule.ErrorColor)
@@ -1587,14 +1578,12 @@ Nochangeset:
     ''' </summary>
     Private Shared Function NextChangesetSameLabel(ByVal mserveritem As String) As Integer
         Dim MDataSet As New DataSet
-        Dim Rtn As Integer = 0
 
 
         SQLstr = "select Changesetid  from " & dbcreate.MigrationDB & ".dbo.VersionFile where Type = 'Branch' and  Changesetid > " & Mcsid & " And ServerItem = '" & mserveritem.Replace("'", "''") & "'"
         MDataSet = Get_DataSet(SQLstr, CN)
 
-        Rtn = MDataSet.Tables(0).Rows.Count
-        Return Rtn
+        Return MDataSet.Tables(0).Rows.Count
 
     End Function
     Private Shared Function Get_labelname(ByVal RS As DataRow) As String
@@ -1786,22 +1775,16 @@ Nochangeset:
     ''' checking the spooler.
     ''' </summary>
     Private Shared Function Move_mainchangeset() As Boolean
-        Dim Mmovechangeset As Boolean = True
         If SVNChangesetmoved = True Then
-            Return Mmovechangeset
+            Return True
         End If
-        If Check_process(SpoolerPath, "") = False Then
-            Mmovechangeset = False
-        End If
-        Return Mmovechangeset
+        Return Check_process(SpoolerPath, "")
     End Function
     ''' <summary>
     ''' Returns False for an empty item or when the pending spooler checkout has not completed. The
     ''' item is checked out straight into the working folder.
     ''' </summary>
     Private Shared Function ServerItem_checkout(ByVal Serveritem As String, ByVal mVfrom As Integer) As Boolean
-        Dim PCheckOut As Boolean = False
-
         If Serveritem = "" Then
 
             Exit Function
@@ -1811,8 +1794,7 @@ Nochangeset:
             Exit Function
         End If
         SvnFilesCheckout.Run(Get_SvnCheckoutFileArgs(LocalrootPath, mVfrom, TFSrevision, Serveritem))
-        PCheckOut = Check_process(LocalrootPath, Serveritem)
-        Return PCheckOut
+        Return Check_process(LocalrootPath, Serveritem)
     End Function
 
     Private Shared Sub Checkout_BranchFrom(ByVal RS As DataRow)
@@ -1831,7 +1813,7 @@ Nochangeset:
 
             ' Overwrite and GetAll force the local copy to be rewritten at the branch point, even
             ' if the workspace thinks it is already current.
-            Dim mResult As GetStatus = WS.Get(xArgs, vscsno, RecursionType.Full, GetOptions.Overwrite Or GetOptions.GetAll)
+            WS.Get(xArgs, vscsno, RecursionType.Full, GetOptions.Overwrite Or GetOptions.GetAll)
 
             Application.DoEvents()
         Catch ex As Exception
