@@ -1,5 +1,3 @@
-Imports System.IO.StringWriter
-Imports System.Net.Mail
 Imports System.Data.SqlClient
 Imports System.Diagnostics
 
@@ -14,13 +12,13 @@ Public Class SvnFilesCheckout
     Public Shared MyReport As String = "OK"
     Public Shared Msg As String = ""
 
-    Public Shared Sub Run(ByVal Process As String)
-        RunExe(Process)
+    Public Shared Sub Run(ByVal Args As String)
+        RunExe(Args)
     End Sub
 
-    Private Shared Sub RunExe(ByVal Process As String)
+    Private Shared Sub RunExe(ByVal Args As String)
 
-        If Process = "" Then Exit Sub
+        If Args = "" Then Exit Sub
         Try
 
             Checkoutprocess = True
@@ -36,7 +34,7 @@ Public Class SvnFilesCheckout
             AddHandler P.OutputDataReceived, New DataReceivedEventHandler(AddressOf OutputDataReceived)
             AddHandler P.ErrorDataReceived, New DataReceivedEventHandler(AddressOf ErrorDataReceived)
             AddHandler P.Exited, AddressOf ProcessFinished
-            P.StartInfo.Arguments = Process
+            P.StartInfo.Arguments = Args
             P.StartInfo.UseShellExecute = False
             P.StartInfo.WorkingDirectory = Application.StartupPath
             P.EnableRaisingEvents = True

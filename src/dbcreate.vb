@@ -1,7 +1,6 @@
 Imports Microsoft.TeamFoundation.Client
 Imports Microsoft.TeamFoundation.VersionControl.Client
 Imports Microsoft.TeamFoundation.WorkItemTracking.Client
-Imports System.Data.SqlClient.SqlConnection
 Imports System
 Imports System.Text
 Imports System.Collections.Generic
@@ -12,7 +11,6 @@ Module dbcreate
     Public UserNameMap As New Dictionary(Of String, String)
     Public UserIDMap As New Dictionary(Of String, String)
     Public Function Create_DataBase() As Boolean
-        Dim Str As String
         Dim CN As SqlClient.SqlConnection = Nothing
         Create_DataBase = False
         Try
