@@ -59,7 +59,7 @@ Public Class Wi_Restore
         Dim dc As DataColumn
 
         Dim Revdate As Date
-        Dim strExport As String = Nothing
+        Dim mappedName As String = Nothing
         Dim NotFirstRow As Boolean = False
         Tfs = TfsUtil.m_TFS
         mProject = Mymain.TFSProject.Text
@@ -122,16 +122,16 @@ Public Class Wi_Restore
                                 Case CoreFieldReferenceNames.AssignedTo, CoreFieldReferenceNames.ChangedBy, "Microsoft.VSTS.Common.ActivatedBy", _
                                      "Microsoft.VSTS.Common.ClosedBy", "Microsoft.VSTS.Common.ResolvedBy"
                                     Dim userFound As Boolean = False
-                                    strExport = Nothing
+                                    mappedName = Nothing
                                     If IsDBNull(rowItem(wif.Name)) = False Then
                                         userFound = UserNameMap.ContainsKey(rowItem(wif.Name))
                                         If userFound = True Then
-                                            strExport = UserNameMap.Item(rowItem(wif.Name))
+                                            mappedName = UserNameMap.Item(rowItem(wif.Name))
                                         End If
                                     End If
                                     ' Names missing from UserNameMap, and nulls, clear the field
                                     ' rather than keeping the source name.
-                                    WorkItem1.Fields(wif.Name).Value = strExport
+                                    WorkItem1.Fields(wif.Name).Value = mappedName
 
                                 Case Else
                                     Select Case wif.Name
